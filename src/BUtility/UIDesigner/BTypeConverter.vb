@@ -1,0 +1,39 @@
+Imports System.ComponentModel
+
+Namespace BUtility.UIDesigner
+    ''' <summary>
+    ''' Expandable designer converter: it shows the sub-properties and an empty text summary.
+    ''' </summary>
+    Public Class BTypeConverter
+        Inherits ExpandableObjectConverter
+
+        Public Sub New()
+        End Sub
+
+
+        Public Overrides Function CanConvertTo(ByVal context As ITypeDescriptorContext, ByVal destinationType As Type) As Boolean
+
+
+            If destinationType Is GetType(BTypeConverter) Then
+                Return True
+            End If
+
+            Return MyBase.CanConvertFrom(context, destinationType)
+        End Function
+
+        Public Overrides Function ConvertTo(ByVal context As ITypeDescriptorContext, ByVal culture As System.Globalization.CultureInfo, ByVal value As Object, ByVal destinationType As Type) As Object
+
+
+            ' Only values of this same type get the empty text; all others use the base
+            ' conversion.
+            If destinationType Is GetType(String) AndAlso TypeOf value Is BTypeConverter Then
+                Dim so As BTypeConverter = CType(value, BTypeConverter)
+                'ritorno nullo poichè utilizzata la descrizione personalizzata del tipo
+                Return ""
+            End If
+
+            Return MyBase.ConvertTo(context, culture, value, destinationType)
+        End Function
+
+    End Class
+End Namespace
