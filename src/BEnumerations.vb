@@ -1,3 +1,4 @@
+Namespace BEnumerations
 Public Module BEnumerations
 #Region "Enum"
     ''' <summary>
@@ -7,6 +8,7 @@ Public Module BEnumerations
         INFORMATION = 0
         WARNING = 1
         [ERROR] = 2
+        DEBUG = 3
     End Enum
 #Region "Enum DataBase"
     Public Enum eTipoDatoCodificaTracciato
@@ -70,3 +72,4 @@ Public Module BEnumerations
 #End Region
 #End Region
 End Module
+End Namespace

@@ -76,7 +76,7 @@ Namespace BGlobal
         ''' <remarks></remarks>
         Public Function ContaSeparatori(ByVal Str As String, ByVal Car As String) As Integer
             If Str = "" Then Return 0
-            Return Str.Split(Car, StringSplitOptions.None).Length - 1
+            Return Str.Split(New String() {Car}, StringSplitOptions.None).Length - 1
         End Function
 
         ''' <summary>
