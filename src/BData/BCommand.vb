@@ -144,6 +144,9 @@ Public Class bCommand
             Select Case m_ProviderSQL
                 Case eDataProvider.ODBC_PROVIDER
                     If TypeOf Value Is OdbcTransaction Then
+                        ' Joined to the connection first: Mono's OdbcCommand drops its transaction
+                        ' when the execute call later assigns a different connection.
+                        m_CmdOdbc.Connection = m_CnnODBC
                         m_CmdOdbc.Transaction = CType(Value, OdbcTransaction)
                     Else
                         Throw New BErrorProviderDB()

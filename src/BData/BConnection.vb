@@ -684,7 +684,7 @@ Namespace BData
                 If TipoComando = CommandType.StoredProcedure Then
                     Return New BDataTable(SqlCommand, Me, CommandType.StoredProcedure, CommandTimeout, ExecuteFillSchema)
                 Else
-                    Return ApriDT(SqlCommand)
+                    Return ApriDT(SqlCommand, CommandTimeout, ExecuteFillSchema)
                 End If
             Catch ex As Exception
                 Throw ex

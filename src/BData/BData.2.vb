@@ -304,18 +304,16 @@ Namespace BData
             m_ConnectionString = "DATA SOURCE=" & Me.NomeServer & "; INITIAL CATALOG=" & Me.m_NomeDatabase & "; USER ID =" & Me.Utente & "; PASSWORD=" & Me.Password
         End Sub
         ''' <summary>
-        ''' The copied ConnectionString is assigned first, and then the NomeDatabase, NomeServer and
-        ''' Utente setters rebuild it from the fields. Utente is set after Password, so the clone
-        ''' always holds the string SetConnectionString produces, even when the source held a
-        ''' hand-set string.
+        ''' The copied ConnectionString is assigned last, after the NomeDatabase, NomeServer and
+        ''' Utente setters have rebuilt it, so the clone keeps the source's string.
         ''' </summary>
         Public Function Clone() As BSettingDatabase
-            Return New BSettingDatabase With {.ConnectionString = Me.ConnectionString,
+            Return New BSettingDatabase With {
                 .C_D = Me.C_D, .C_FalseBool = Me.C_FalseBool,
                 .C_Like = Me.C_Like, .C_LikeSing = Me.C_LikeSing, .C_S = Me.C_S, .C_TrueBool = Me.C_TrueBool,
                 .F_Data = Me.F_Data, .F_Ora = Me.F_Ora, .Message = Me.Message,
                 .NomeDatabase = Me.NomeDatabase, .NomeServer = Me.NomeServer, .Password = Me.Password,
-                .Provider = Me.Provider, .Utente = Me.Utente}
+                .Provider = Me.Provider, .Utente = Me.Utente, .ConnectionString = Me.ConnectionString}
         End Function
     End Class
 End Namespace

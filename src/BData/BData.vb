@@ -236,9 +236,10 @@ Namespace BData
       With Me
         m_Provider = cnn.Setting.Provider
         m_Message = cnn.Setting.Message
-        ' No adapter exists yet at this point, so this only stores the value.
-        .Timeout = CommandTimeout
+        m_Timeout = CommandTimeout
+        m_SqlCommand = SPName
         Dim Cmd As New bCommand(m_Provider, SPName, cnn.Connection)
+        Cmd.Timeout = CommandTimeout
         Cmd.CommandType = CommandType.StoredProcedure
         Select Case .m_Provider
           Case eDataProvider.OLEDB_PROVIDER

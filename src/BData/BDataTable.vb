@@ -155,6 +155,7 @@ Public Class BDataTable
                m_DtaSQL.Fill(Me)
          End Select
       Else
+         Timeout = CommandTimeout
          _New(SqlCommand, cnn)
       End If
    End Sub

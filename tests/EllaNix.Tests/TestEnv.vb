@@ -1,0 +1,31 @@
+Imports EllaNix.BData
+Imports EllaNix.BEnumerations
+
+''' <summary>Servers and folders that test.sh starts and hands on through the environment.</summary>
+Module TestEnv
+    Function Env(name As String) As String
+        Dim v As String = Environment.GetEnvironmentVariable(name)
+        If String.IsNullOrEmpty(v) Then Throw New InvalidOperationException(name & " is not set: run the tests through test.sh")
+        Return v
+    End Function
+
+    Function Setting() As BSettingDatabase
+        Return New BSettingDatabase("ellanix", eDataProvider.ODBC_PROVIDER) With {.ConnectionString = Env("ELLANIX_ODBC")}
+    End Function
+
+    ''' <summary>Runs SQL on a connection of its own, e.g. to create a test's tables.</summary>
+    Sub Sql(text As String)
+        Using c As New BConnection(Setting())
+            c.ExecuteNonQuery(text)
+            c.ChiudiDatabase()
+        End Using
+    End Sub
+
+    Function TempFile(ext As String) As String
+        Return IO.Path.Combine(IO.Path.GetTempPath(), "ellanix_" & Guid.NewGuid().ToString("N") & ext)
+    End Function
+
+    Sub ItCulture()
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("it-IT")
+    End Sub
+End Module
