@@ -41,7 +41,7 @@ Public Class BCodificaTracciato
         Dim objCampo As New BCodificaTracciatoCampo With {
             .NomeCampo = NomeCampo,
             .LungCampo = LungCampo,
-            .FormatoCampo = ""
+            .FormatoCampo = eFormatoCampoCodificaTracciato.SPAZI_FINALI
         }
         _AggiungiCampo(objCampo)
 

@@ -903,7 +903,7 @@ Namespace BData
                         Next
                         vDT.Rows.Add(vNewRow)
                     Loop
-
+                    vFile.Close()
                 End If
 
                 Return vDT
@@ -932,8 +932,10 @@ Namespace BData
 
             Try
                 'inizializzo la cosa....
-                If Codifica.SeparatoreCampo = "" Then
-                    Codifica.SeparatoreCampo = "■"
+                ' Separator used only to join and split the fields read; the caller's layout stays as it is
+                Dim Sep As String = Codifica.SeparatoreCampo
+                If Sep = "" Then
+                    Sep = "■"
                 End If
 
                 For i = 1 To Codifica.Count
@@ -1003,11 +1005,11 @@ Namespace BData
                                 If i = 1 Then
                                     RigaTMP = vCampo
                                 Else
-                                    RigaTMP = RigaTMP & Codifica.SeparatoreCampo & vCampo
+                                    RigaTMP = RigaTMP & Sep & vCampo
                                 End If
 
                             Next
-                            Riga = RigaTMP.Split(New String() {Codifica.SeparatoreCampo}, StringSplitOptions.None)
+                            Riga = RigaTMP.Split(New String() {Sep}, StringSplitOptions.None)
                             vNewRow = vDT.NewRow
                             For i = 0 To Riga.Length - 1
 
@@ -1239,7 +1241,7 @@ Namespace BData
                             RigaTmp = ""
                             For Colonna = 0 To .Columns.Count - 1
                                 Campo = .Rows(Riga).Item(Colonna) & ""
-                                If RigaTmp = "" Then
+                                If Colonna = 0 Then
                                     RigaTmp = Campo
                                 Else
                                     RigaTmp = RigaTmp & Separatore & Campo
@@ -1301,7 +1303,7 @@ Namespace BData
                                     Select Case .TipoDatoCampo
                                         Case BEnumerations.eTipoDatoCodificaTracciato.TESTO
                                             If .LungCampo < Campo.Length Then
-                                                Campo = Campo.Substring(0, .LungCampo - 1)
+                                                Campo = Campo.Substring(0, .LungCampo)
                                             End If
 
                                             Select Case .FormatoCampo
@@ -1316,7 +1318,7 @@ Namespace BData
                                                     CampoNew = StrDup(.LungCampo - Campo.Length, "0") & Campo
 
                                                 Case Else
-                                                    'niente da fare
+                                                    CampoNew = Campo
                                             End Select
                                         Case BEnumerations.eTipoDatoCodificaTracciato.NUMERICO
                                             'arrotonda il campo
@@ -1339,7 +1341,7 @@ Namespace BData
                                                     Par2 = StrDup(.LungCampo - Par2.Length - .NumeroDecimali, "0") & Par2
                                                     CampoNew = Par2 & Par1
                                                 Case Else
-                                                    'niente da fare
+                                                    CampoNew = Campo
                                             End Select
 
                                         Case BEnumerations.eTipoDatoCodificaTracciato.DATA
@@ -1347,10 +1349,10 @@ Namespace BData
 
                                     End Select
 
-                                    If RigaTmp = "" Then
+                                    If Colonna = 0 Then
                                         'Aggiungo un separatore di campo 
                                         'solo al secondo campo
-                                        RigaTmp = .PrefissoCampo & CampoNew
+                                        RigaTmp = RigaTmp & .PrefissoCampo & CampoNew
                                     Else
                                         RigaTmp = RigaTmp & Codifica.SeparatoreCampo & .PrefissoCampo & CampoNew
                                     End If
