@@ -55,7 +55,12 @@ Namespace BFormule
         End Function
         Private Function CorreggiCondition(ByVal Cond As String) As String
             ' Strips link words left at the edges by the split, e.g. "a=1 and" becomes "A=1".
-            Return Cond.ToUpper.Trim.Replace(" AND", "").Replace("AND ", "").Replace(" OR", "").Replace("OR ", "")
+            Dim c As String = Cond.ToUpper.Trim
+            For Each Link As String In {"AND", "OR"}
+                If c.StartsWith(Link & " ") Then c = c.Substring(Link.Length + 1).Trim
+                If c.EndsWith(" " & Link) Then c = c.Substring(0, c.Length - Link.Length - 1).Trim
+            Next
+            Return c
         End Function
         Private Function GetCongiunzione(ByVal v As String) As eCongiunzione
             Select Case v.Trim.ToUpper()
@@ -68,45 +73,45 @@ Namespace BFormule
             End Select
         End Function
         ''' <summary>
-        ''' Operators are tried in the order listed and the first one found wins. Operatore and LOp
-        ''' hold the last operator tried, so with no match the result is -1 while Operatore reads
-        ''' SIMILE and LOp is 4.
+        ''' Operators are tried in the order listed, two-character ones first, and the first one
+        ''' found wins. Operatore and LOp hold the last operator tried, so with no match the result
+        ''' is -1 while Operatore reads SIMILE and LOp is 4.
         ''' </summary>
         Private Function GetIndexOperatore(ByVal cond As String, ByRef LOp As Integer) As Integer
             Dim Ind As Integer = -1
             Dim Op As String = ""
-            Operatore = eOperatore.UGUALE
-            Op = "="
-            LOp = Op.Length
-            Ind = cond.IndexOf(Op)
-            If Ind <> -1 Then Return Ind
-            ' 2
             Operatore = eOperatore.DIVERSO
             Op = "<>"
             LOp = Op.Length
             Ind = cond.IndexOf(Op)
             If Ind <> -1 Then Return Ind
-            ' 3
-            Operatore = eOperatore.MAGGIORE
-            Op = ">"
-            LOp = Op.Length
-            Ind = cond.IndexOf(Op)
-            If Ind <> -1 Then Return Ind
-            ' 4
+            ' 2
             Operatore = eOperatore.MAGGIOREUGUALE
             Op = ">="
             LOp = Op.Length
             Ind = cond.IndexOf(Op)
             If Ind <> -1 Then Return Ind
+            ' 3
+            Operatore = eOperatore.MINOREUGUALE
+            Op = "<="
+            LOp = Op.Length
+            Ind = cond.IndexOf(Op)
+            If Ind <> -1 Then Return Ind
+            ' 4
+            Operatore = eOperatore.UGUALE
+            Op = "="
+            LOp = Op.Length
+            Ind = cond.IndexOf(Op)
+            If Ind <> -1 Then Return Ind
             ' 5
-            Operatore = eOperatore.MINORE
-            Op = "<"
+            Operatore = eOperatore.MAGGIORE
+            Op = ">"
             LOp = Op.Length
             Ind = cond.IndexOf(Op)
             If Ind <> -1 Then Return Ind
             ' 6
-            Operatore = eOperatore.MINOREUGUALE
-            Op = "<="
+            Operatore = eOperatore.MINORE
+            Op = "<"
             LOp = Op.Length
             Ind = cond.IndexOf(Op)
             If Ind <> -1 Then Return Ind
@@ -173,48 +178,31 @@ Namespace BFormule
             Dim Subexp As String = ""
             Dim IndPC As Integer = -1
             Dim [Rem] As String = ""
-            Dim Ind As Integer = -1, Ind2 As Integer = -1
+            Dim Ind As Integer = -1
             Dim sb As BExpressions = Nothing
 
-            ' Text before the first "(" is split into plain conditions.
+            ' Text before each "(" is split into plain conditions; the group runs to its matching ")".
             Ind = Exp.IndexOf("(")
             If Ind <> -1 Then
-                [Rem] = Exp.Substring(0, Ind)
-                If ([Rem].Trim <> "") Then AddConditions([Rem])
-                Exp = Exp.Substring(Ind + 1)
-                Ind2 = Exp.IndexOf("(")
-                If Ind2 <> -1 Then
-
-                Else
-                    ' When no second "(" follows, the group ends at the first ")".
-                    IndPC = Exp.IndexOf(")")
+                Do While Ind <> -1
+                    [Rem] = Exp.Substring(0, Ind)
+                    If ([Rem].Trim <> "") Then AddConditions([Rem])
+                    Exp = Exp.Substring(Ind + 1)
+                    IndPC = GetIndexParentClose(Exp)
+                    If IndPC = -1 Then
+                        'errore
+                        Me.IsWrongExpression = True
+                        Me.SubExpressions = Nothing
+                        Me.Conditions = Nothing
+                        Exit Sub
+                    End If
                     Subexp = Exp.Substring(0, IndPC)
                     sb = New BExpressions(Subexp)
                     sb.Congunzione = GetCongunzione(Subexp)
                     If SubExpressions Is Nothing Then SubExpressions = New List(Of BExpressions)
                     SubExpressions.Add(sb)
                     Exp = Exp.Substring(IndPC + 1)
-                End If
-                Do While Ind2 <> -1
-                    If Ind2 > 0 Then
-                        ' Nested groups need the matching ")", not the first one.
-                        IndPC = GetIndexParentClose(Exp)
-                        If IndPC = -1 Then
-                            'errore
-                            Me.IsWrongExpression = True
-                            Me.SubExpressions = Nothing
-                            Me.Conditions = Nothing
-                            Exit Sub
-                        Else
-                            Subexp = Exp.Substring(0, IndPC)
-                            sb = New BExpressions(Subexp)
-                            sb.Congunzione = GetCongunzione(Subexp)
-                            If SubExpressions Is Nothing Then SubExpressions = New List(Of BExpressions)
-                            SubExpressions.Add(sb)
-                            Exp = Exp.Substring(IndPC + 1)
-                            Ind2 = Exp.IndexOf("(")
-                        End If
-                    End If
+                    Ind = Exp.IndexOf("(")
                 Loop
                 ' Text after the last group becomes plain conditions.
                 If Exp <> "" Then
@@ -291,36 +279,19 @@ Namespace BFormule
             Return -1
         End Function
         ''' <summary>
-        ''' The first loop counts the "(" that open before the first ")". The second loop then
-        ''' passes over that count plus one ")".
+        ''' Index of the ")" that closes a group whose "(" stands just before Exp, passing over
+        ''' nested groups; -1 when the group is not closed.
         ''' </summary>
         Private Function GetIndexParentClose(ByVal Exp As String) As Integer
-            Dim IndPC As Integer = 0
-            Dim IndPO As Integer = -1
-            Dim IndPC1 As Integer = -1
-            Dim Ind As Integer = 0
-            Dim [Rem] As String = ""
-            IndPC1 = Exp.IndexOf(")")
-            IndPO = Exp.IndexOf("(")
-            [Rem] = Exp
-            Do While IndPO <> -1
-                If IndPC1 < IndPO Then Exit Do
-                IndPC = IndPC + 1
-                [Rem] = [Rem].Substring(IndPO + 1)
-                IndPO = [Rem].IndexOf("(")
-                IndPC1 = [Rem].IndexOf(")")
-            Loop
-            [Rem] = Exp
-            For i As Integer = IndPC To 0 Step -1
-                IndPC1 = [Rem].IndexOf(")")
-                If IndPC1 = 0 Then
-                    Ind = Ind + 1
-                Else
-                    Ind = Ind + IndPC1
+            Dim Livello As Integer = 0
+            For i As Integer = 0 To Exp.Length - 1
+                If Exp(i) = "(" Then Livello += 1
+                If Exp(i) = ")" Then
+                    If Livello = 0 Then Return i
+                    Livello -= 1
                 End If
-                [Rem] = [Rem].Substring(IndPC1 + 1)
             Next
-            Return Ind
+            Return -1
         End Function
         ''' <summary>
         ''' A group takes the first AND/OR after it in the parent text, or failing that the first

@@ -592,6 +592,11 @@ Namespace BGlobal
                             If ConMessaggio = True Then Msg = "Festa dei lavoratori..."
                             Risultato = True
                         End If
+                    Case 6
+                        If Giorno = 2 Then
+                            If ConMessaggio = True Then Msg = "Festa della Repubblica..."
+                            Risultato = True
+                        End If
                     Case 8
                         If Giorno = 15 Then
                             If ConMessaggio = True Then Msg = "Ferragosto..."
@@ -694,6 +699,7 @@ Namespace BGlobal
         ''' <remarks></remarks>
         Public Function CreatePathFileWeb(ByVal Path As String, ByVal FileName As String) As String
             Dim fPath As String = ""
+            If Path = "" Then Return FileName
             If Path.Substring(Path.Length - 1) = "/" Then
                 fPath = Path & FileName
             Else
