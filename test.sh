@@ -91,7 +91,7 @@ export ELLANIX_RAR="$ROOT/stubs/rar/rar"
 
 # Windows event log (BLogTracer) through Mono's local event log
 export MONO_EVENTLOG_TYPE="local:$WORK/eventlog"
-export LANG=it_IT.UTF-8 DOTNET_CLI_UI_LANGUAGE=en
+export LANG=it_IT.UTF-8 DOTNET_CLI_UI_LANGUAGE=en MONO_IOMAP=all
 export ELLANIX_WORK="$WORK"
 
 dotnet test tests/EllaNix.Tests "$@"

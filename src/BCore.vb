@@ -9,7 +9,7 @@ Public Module BCore
 	''' </summary>
 	''' <returns></returns>
 	Public Function GetApplicationPath() As String
-		' Returns only the folder part of the assembly's CodeBase; the file name is dropped.
-		Return System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().CodeBase)
+		' Returns the folder on disk that holds the assembly; the file name is dropped.
+		Return System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location)
 	End Function
 End Module

@@ -680,6 +680,7 @@ Namespace BBaseClass
                 ' When CheckBConfig returns False, no timer is created and the service does not
                 ' run.
                 If Me.CheckBConfig() Then
+                    Me.m_Stopped = False
                     If (Not Me.Debug) Then
                         ' Due time and period are both GetTimer() milliseconds, so the first run
                         ' comes one interval after start.
@@ -718,7 +719,8 @@ Namespace BBaseClass
         Public Overridable Sub StopService()
 
             ' Debug must hold the same value as at StartService, because it decides which of the
-            ' two timers is disposed.
+            ' two timers is disposed. A run in progress sees m_Stopped and starts no new timer.
+            Me.m_Stopped = True
             If (Not Me.Debug) Then
                 If Not Me.Tmr Is Nothing Then
                     Me.Tmr.Dispose()
@@ -788,7 +790,7 @@ Namespace BBaseClass
                 Me.m_IsExecuting = False
                 ' GetTimer is read again on every run, so a derived class can change the interval
                 ' between elaborations.
-                Me.Tmr = New Threading.Timer(Me.OnTime, Nothing, Me.GetTimer(), Me.GetTimer())
+                If Not Me.m_Stopped Then Me.Tmr = New Threading.Timer(Me.OnTime, Nothing, Me.GetTimer(), Me.GetTimer())
                 RaiseEvent ElaborationFinished(Me, Now.TimeOfDay)
             End Try
         End Sub
@@ -838,6 +840,12 @@ Namespace BBaseClass
         ''' True only while Elaboration runs, and reset in both handlers' Finally blocks.
         ''' </summary>
         Private m_IsExecuting As Boolean
+
+        ''' <summary>
+        ''' Set by StopService, cleared by StartService.
+        ''' </summary>
+        Private m_Stopped As Boolean
+
         Public ReadOnly Property IsExecuting As Boolean
             Get
                 Return Me.m_IsExecuting

@@ -40,6 +40,8 @@ Namespace BConfigurations
                 Dim config As Configuration = ConfigurationManager.OpenExeConfiguration(ConfigurationUserLevel.None)
 
                 'Save the configuration file.
+                ' Add appends to a key that already exists, so the old value is removed first.
+                config.AppSettings.Settings.Remove(KeyName)
                 config.AppSettings.Settings.Add(KeyName, Value)
                 ' Modified saves only the changed settings. RefreshSection makes the next
                 ' ConfigurationManager.AppSettings read see the new value.

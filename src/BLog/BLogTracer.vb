@@ -227,7 +227,7 @@ Public Module BLogTracer
 
         ris = WriteOnFile(severity, Source, Message, PathFile)
 
-        If WriteOnEventLog(CType(CByte(CSeverityEventLog(severity)), eSeverity), Source, Message) = False Then
+        If WriteOnEventLog(severity, Source, Message) = False Then
             ris = False
         End If
 

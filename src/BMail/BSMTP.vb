@@ -323,6 +323,8 @@ Namespace BMail
 
 				' 'Invio la mail
 				If Asyncr Then
+					' Removed first so the callback is attached once, however many sends.
+					RemoveHandler Me.SMTP.SendCompleted, AddressOf SendCompletedCallback
 					AddHandler Me.SMTP.SendCompleted, AddressOf SendCompletedCallback
 					SMTP.SendAsync(mail, mail.From.Address + "_" + Me.Destinatari(0))
 				Else
@@ -345,7 +347,8 @@ Namespace BMail
 
 				Return False
 			Finally
-				If mail IsNot Nothing Then
+				' An asynchronous send still reads the message after this returns.
+				If mail IsNot Nothing AndAlso Not Asyncr Then
 					mail.Dispose()
 				End If
 			End Try

@@ -110,15 +110,17 @@ Public Class BThreadQueue
         Try
 
             Console.WriteLine(String.Format("Fine thread {0} in ", MBThread.Nome) & DateDiff(DateInterval.Second, ds, df))
-            NumTaskInExec -= 1
-
-            ' The event fires only when nothing is queued and nothing is running. And evaluates
-            ' both sides.
-            tmp = m_Tasks.Count = 0 And NumTaskInExec = 0
+            ' The count and the queue are read under the lock Execute takes, so exactly one task
+            ' sees both at zero.
+            SyncLock m_Tasks
+                NumTaskInExec -= 1
+                tmp = m_Tasks.Count = 0 And NumTaskInExec = 0
+            End SyncLock
 
             If tmp Then RaiseEvent AllTaskCompleted(m_StartTime, Now)
         Catch ex As Exception
-            Failed(ex, MBThread)
+            ' The task is already counted down; only the error is reported.
+            Console.WriteLine("Si è verificato il seguente errore: " & ex.Message)
         Finally
             ' Handlers are detached after either outcome, even if the bookkeeping above threw.
             RemoveHandler MBThread.Completed, AddressOf Finish
@@ -136,9 +138,10 @@ Public Class BThreadQueue
 
         Try
             'I check to see if the Queue is empty not considering the last terminated thread 
-            NumTaskInExec -= 1
-
-            tmp = m_Tasks.Count = 0 And NumTaskInExec = 0
+            SyncLock m_Tasks
+                NumTaskInExec -= 1
+                tmp = m_Tasks.Count = 0 And NumTaskInExec = 0
+            End SyncLock
 
             If tmp Then RaiseEvent AllTaskCompleted(m_StartTime, Now)
 

@@ -18,16 +18,15 @@ Namespace BUtility.UIDesigner
                 Return True
             End If
 
-            Return MyBase.CanConvertFrom(context, destinationType)
+            Return MyBase.CanConvertTo(context, destinationType)
         End Function
 
         Public Overrides Function ConvertTo(ByVal context As ITypeDescriptorContext, ByVal culture As System.Globalization.CultureInfo, ByVal value As Object, ByVal destinationType As Type) As Object
 
 
-            ' Only values of this same type get the empty text; all others use the base
-            ' conversion.
-            If destinationType Is GetType(String) AndAlso TypeOf value Is BTypeConverter Then
-                Dim so As BTypeConverter = CType(value, BTypeConverter)
+            ' The objects that carry this converter get the empty text; other conversions use
+            ' the base one.
+            If destinationType Is GetType(String) AndAlso value IsNot Nothing Then
                 'ritorno nullo poichè utilizzata la descrizione personalizzata del tipo
                 Return ""
             End If
