@@ -91,8 +91,7 @@ Public Class ServiceTests
         Assert.IsType(Of UIDesigner.BTypeConverter)(conv)
         Assert.True(conv.GetPropertiesSupported())
         Assert.Contains("Server", conv.GetProperties(impostazioni).Cast(Of PropertyDescriptor).Select(Function(p) p.Name))
-        Assert.True(conv.CanConvertTo(GetType(String)))
-        Assert.Equal("", conv.ConvertTo(impostazioni, GetType(String)))
+        Assert.Equal("", conv.ConvertToString(impostazioni))
         Assert.IsType(Of UIDesigner.BTypeConverter)(TypeDescriptor.GetConverter(GetType(DataTests.Cliente)))
     End Sub
 

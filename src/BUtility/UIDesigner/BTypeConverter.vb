@@ -18,7 +18,10 @@ Namespace BUtility.UIDesigner
                 Return True
             End If
 
-            Return MyBase.CanConvertTo(context, destinationType)
+            ' Asks CanConvertFrom on purpose: it answers False for String, and Newtonsoft.Json
+            ' serializes a type whose converter converts to String as that string, so ToJson and
+            ' BBaseSetting.Update would write "" instead of the object.
+            Return MyBase.CanConvertFrom(context, destinationType)
         End Function
 
         Public Overrides Function ConvertTo(ByVal context As ITypeDescriptorContext, ByVal culture As System.Globalization.CultureInfo, ByVal value As Object, ByVal destinationType As Type) As Object
