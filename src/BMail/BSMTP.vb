@@ -481,9 +481,7 @@ Namespace BMail
 
 			If (e.Cancelled) Then
 				msg = String.Format("[{0}] Invio email annullato.", token)
-			End If
-
-			If Not (e.Error Is Nothing) Then
+			ElseIf Not (e.Error Is Nothing) Then
 				msg = String.Format("[{0}] {1}", token, e.Error.ToString())
 				Me.AddException(msg)
 				msg = String.Format("[{0}] Invio email non riuscito.", token)
