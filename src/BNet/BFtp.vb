@@ -225,9 +225,8 @@ Public Class BFtp
         Dim reqFtp As FtpWebRequest = Nothing
         Dim respFTP As FtpWebResponse = Nothing
         Try
-            ' With OverwriteFolder False, FileName is joined to the current Folder and the result
-            ' is stored back in Folder. A second call then builds on the path of the first deleted
-            ' file, unless an overwriting call comes in between.
+            ' With OverwriteFolder False, FileName is joined to the current Folder, which stays
+            ' as it is for the next call.
             SourceFtpFile = GetFullPath(FileName, False)
             reqFtp = GetFTPReq(SourceFtpFile, WebRequestMethods.Ftp.DeleteFile)
             respFTP = reqFtp.GetResponse
@@ -358,15 +357,16 @@ Public Class BFtp
     Private Function GetFullPath(SourceFolder As String, Optional ByVal OverwriteFolder As Boolean = True) As String
         '
         Dim CompleteFolder As String = "ftp://"
-        ' Every public call goes through here, and each one changes Folder as a side effect.
+        Dim Percorso As String = SourceFolder
+        ' An overwriting call replaces Folder; otherwise the path is built on Folder, which stays.
         If OverwriteFolder = True Then
             Me.Folder = SourceFolder
         Else
-            Me.Folder = BGlobal.BGlobal.CreatePathFileWeb(Me.Folder, SourceFolder)
+            Percorso = BGlobal.BGlobal.CreatePathFileWeb(Me.Folder, SourceFolder)
         End If
 
-        ' The scheme is joined to ServerName first and then to Folder.
-        Return BGlobal.BGlobal.CreatePathFileWeb(BGlobal.BGlobal.CreatePathFileWeb(CompleteFolder, Me.ServerName), Me.Folder)
+        ' The scheme is joined to ServerName and Port first and then to the path.
+        Return BGlobal.BGlobal.CreatePathFileWeb(BGlobal.BGlobal.CreatePathFileWeb(CompleteFolder, Me.ServerName & ":" & Me.Port), Percorso)
     End Function
     ''' <summary>
     ''' Permette di generare un log sia all'interno della propiretá LogText che su Configlog se é specificata.

@@ -93,18 +93,15 @@ Public Class BFtpItem
             Dim HourString As String = sData.Substring(9, 2)
             Dim MinuteString As String = sData.Substring(12, 2)
             Dim AMString As String = sData.Substring(14, 2)
-            If AMString.ToUpper = "AM" Then
-                Return New Date(YearString, MonthString, DayString, HourString, MinuteString, 0)
-            Else
-                ' PM adds 12 to the hour, so 08PM gives 20. A sum of 24 or more becomes 0.
-                Dim Hour As Integer = BGlobal.BGlobal.PrendiNumero(HourString) + 12
-                If Hour >= 24 Then Hour = 0
-                Return New Date(YearString, MonthString, DayString, Hour, MinuteString, 0)
-            End If
+            ' 12AM is hour 0, 12PM hour 12, 08PM hour 20; the two-digit year is read as the calendar does ("15" is 2015).
+            Dim Hour As Integer = BGlobal.BGlobal.PrendiNumero(HourString) Mod 12
+            If AMString.ToUpper = "PM" Then Hour += 12
+            Dim Year As Integer = Globalization.CultureInfo.InvariantCulture.Calendar.ToFourDigitYear(CInt(YearString))
+            Return New Date(Year, MonthString, DayString, Hour, MinuteString, 0)
         Else
-            ' This format carries no year, so the current one is prefixed before the implicit
-            ' conversion to Date. Text that does not parse throws InvalidCastException.
-            Return Date.Now.Year & " " & sData
+            ' This format carries no year, so the current one is prefixed. The server writes English
+            ' month names, so the text is parsed with the invariant culture.
+            Return Date.Parse(Date.Now.Year & " " & sData, Globalization.CultureInfo.InvariantCulture)
         End If
     End Function
 
