@@ -138,7 +138,8 @@ Namespace BSecurity
                 End If
 
                 strBody = New StringBuilder()
-                While (reader.Read())
+                ' ReadOuterXml already moves to the next sibling, so no Read between elements.
+                While reader.NodeType = XmlNodeType.Element
 
                     strBody.Append(reader.ReadOuterXml())
                 End While
