@@ -15,7 +15,7 @@ Namespace BUtility
         ''' <summary>
         ''' Kept only when the constructor gets an empty PathFileRarExe.
         ''' </summary>
-        Private m_PathRar As String = "C:\PROGRAMMI\WINRAR"
+        Private m_PathRar As String = "C:\PROGRAMMI\WINRAR\rar.exe"
 #End Region
 
 #Region "Costruttori"
