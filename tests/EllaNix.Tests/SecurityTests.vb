@@ -29,13 +29,6 @@ Public Class SecurityTests
         End Try
     End Sub
 
-    Private Sub Openssl(argomenti As String, cartella As String)
-        Dim p As Process = Process.Start(New ProcessStartInfo("openssl", argomenti) With {.WorkingDirectory = cartella, .UseShellExecute = False, .RedirectStandardError = True})
-        Dim errori As String = p.StandardError.ReadToEnd()
-        p.WaitForExit()
-        Assert.True(p.ExitCode = 0, errori)
-    End Sub
-
     <Fact>
     Sub SignedInvoiceFiles()
         Dim cartella As String = TempFile("")
@@ -46,8 +39,8 @@ Public Class SecurityTests
             Dim fattura As String = "<?xml version=""1.0"" encoding=""UTF-8""?>" & vbLf &
                 "<p:FatturaElettronica versione=""FPR12"" xmlns:p=""http://ivaservizi.agenziaentrate.gov.it/docs/xsd/fatture/v1.2"">" & corpo & "</p:FatturaElettronica>"
             IO.File.WriteAllText(IO.Path.Combine(cartella, "f.xml"), fattura)
-            Openssl("req -x509 -newkey rsa:2048 -nodes -keyout k.pem -out c.pem -subj /CN=Prova -days 1", cartella)
-            Openssl("cms -sign -nodetach -binary -in f.xml -signer c.pem -inkey k.pem -outform DER -out f.xml.p7m", cartella)
+            Esegui("openssl", "req -x509 -newkey rsa:2048 -nodes -keyout k.pem -out c.pem -subj /CN=Prova -days 1", cartella)
+            Esegui("openssl", "cms -sign -nodetach -binary -in f.xml -signer c.pem -inkey k.pem -outform DER -out f.xml.p7m", cartella)
             Dim p7m As String = IO.Path.Combine(cartella, "f.xml.p7m")
             Dim p7m64 As String = IO.Path.Combine(cartella, "f64.xml.p7m")
             IO.File.WriteAllText(p7m64, Convert.ToBase64String(IO.File.ReadAllBytes(p7m), Base64FormattingOptions.InsertLineBreaks))

@@ -25,6 +25,16 @@ Module TestEnv
         Return IO.Path.Combine(IO.Path.GetTempPath(), "ellanix_" & Guid.NewGuid().ToString("N") & ext)
     End Function
 
+    '''<summary>Runs a program of this machine (openssl, unzip) and returns what it printed; it must succeed.</summary>
+    Function Esegui(programma As String, argomenti As String, Optional cartella As String = "") As String
+        Dim p As Process = Process.Start(New ProcessStartInfo(programma, argomenti) With {.WorkingDirectory = cartella, .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True})
+        Dim errori As Threading.Tasks.Task(Of String) = p.StandardError.ReadToEndAsync()
+        Dim uscita As String = p.StandardOutput.ReadToEnd()
+        p.WaitForExit()
+        Xunit.Assert.True(p.ExitCode = 0, programma & ": " & errori.Result)
+        Return uscita
+    End Function
+
     Sub ItCulture()
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("it-IT")
     End Sub

@@ -23,13 +23,6 @@ Public Class UtilityTests
         End Try
     End Sub
 
-    Private Function Unzip(argomenti As String) As String
-        Dim p As Process = Process.Start(New ProcessStartInfo("unzip", argomenti) With {.UseShellExecute = False, .RedirectStandardOutput = True})
-        Dim testo As String = p.StandardOutput.ReadToEnd()
-        p.WaitForExit()
-        Return testo
-    End Function
-
     <Fact>
     Sub ZipThroughRar()
         Dim cartella As String = TempFile("")
@@ -46,18 +39,18 @@ Public Class UtilityTests
             Assert.True(zip.AddFile(uno))
             Assert.True(zip.AddFile(due))
             Assert.False(zip.AddFile(IO.Path.Combine(cartella, "manca.txt")))
-            Dim elenco As String = Unzip("-l " & zip.File)
+            Dim elenco As String = Esegui("unzip", "-l " & zip.File)
             Assert.Contains("uno.txt", elenco)
             Assert.Contains("due.txt", elenco)
 
             Assert.True(zip.CreaAutoestraente())
             Dim sfx As String = IO.Path.Combine(cartella, "archivio.exe")
-            Assert.Contains("due.txt", Unzip("-l " & sfx))
+            Assert.Contains("due.txt", Esegui("unzip", "-l " & sfx))
 
             Dim commento As String = IO.Path.Combine(cartella, "commento.txt")
             Assert.True(zip.CreaAutoestraente(commento, "C:\Destinazione"))
             Assert.Equal("path=C:\Destinazione", IO.File.ReadAllText(commento).Trim())
-            Assert.Contains("path=C:\Destinazione", Unzip("-z " & sfx))
+            Assert.Contains("path=C:\Destinazione", Esegui("unzip", "-z " & sfx))
         Finally
             IO.Directory.Delete(cartella, True)
         End Try
