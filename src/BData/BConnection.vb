@@ -932,7 +932,8 @@ Namespace BData
 
             Try
                 'inizializzo la cosa....
-                ' Separator used only to join and split the fields read; the caller's layout stays as it is
+                ' Separator used only to join and split the fields read; the caller's layout stays
+                ' as it is.
                 Dim Sep As String = Codifica.SeparatoreCampo
                 If Sep = "" Then
                     Sep = "■"

@@ -93,7 +93,8 @@ Public Class BFtpItem
             Dim HourString As String = sData.Substring(9, 2)
             Dim MinuteString As String = sData.Substring(12, 2)
             Dim AMString As String = sData.Substring(14, 2)
-            ' 12AM is hour 0, 12PM hour 12, 08PM hour 20; the two-digit year is read as the calendar does ("15" is 2015).
+            ' 12AM is hour 0, 12PM hour 12, 08PM hour 20; the two-digit year is read as the
+            ' calendar does ("15" is 2015).
             Dim Hour As Integer = BGlobal.BGlobal.PrendiNumero(HourString) Mod 12
             If AMString.ToUpper = "PM" Then Hour += 12
             Dim Year As Integer = Globalization.CultureInfo.InvariantCulture.Calendar.ToFourDigitYear(CInt(YearString))
