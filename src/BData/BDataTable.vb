@@ -229,16 +229,13 @@ Public Class BDataTable
             Select Case m_Provider
                Case eDataProvider.OLEDB_PROVIDER
                   m_Dta.InsertCommand.CommandText = UpgradeInsertCommand(m_Dta.InsertCommand.CommandText)
-                  If Not m_Dta.UpdateCommand Is Nothing Then m_Dta.UpdateCommand.CommandText = UpgradeUpdateCommand(sWhere, m_Dta.UpdateCommand.CommandText)
-                  x = m_Dta.Update(Me)
+                  x = EseguiUpdate(m_Dta, m_Dta.UpdateCommand, sWhere)
                Case eDataProvider.ODBC_PROVIDER
                   m_DtaOdbc.InsertCommand.CommandText = UpgradeInsertCommand(m_DtaOdbc.InsertCommand.CommandText)
-                  If Not m_DtaOdbc.UpdateCommand Is Nothing Then m_DtaOdbc.UpdateCommand.CommandText = UpgradeUpdateCommand(sWhere, m_DtaOdbc.UpdateCommand.CommandText)
-                  x = m_DtaOdbc.Update(Me)
+                  x = EseguiUpdate(m_DtaOdbc, m_DtaOdbc.UpdateCommand, sWhere)
                Case eDataProvider.SQL_OLEDB_PROVIDER
                   m_DtaSQL.InsertCommand.CommandText = UpgradeInsertCommand(m_DtaSQL.InsertCommand.CommandText)
-                  If Not m_DtaSQL.UpdateCommand Is Nothing Then m_DtaSQL.UpdateCommand.CommandText = UpgradeUpdateCommand(sWhere, m_DtaSQL.UpdateCommand.CommandText)
-                  x = m_DtaSQL.Update(Me)
+                  x = EseguiUpdate(m_DtaSQL, m_DtaSQL.UpdateCommand, sWhere)
             End Select
             AcceptChanges()
             Return x
@@ -367,9 +364,9 @@ Public Class BDataTable
          Select Case m_Provider
             Case eDataProvider.ODBC_PROVIDER
                cmdBODBC = New OdbcCommandBuilder(m_DtaOdbc)
-               m_DtaOdbc.InsertCommand = cmdBODBC.GetInsertCommand
-               m_DtaOdbc.UpdateCommand = cmdBODBC.GetUpdateCommand
-               m_DtaOdbc.DeleteCommand = cmdBODBC.GetDeleteCommand
+               m_DtaOdbc.InsertCommand = CType(cmdBODBC.GetInsertCommand, ICloneable).Clone
+               m_DtaOdbc.UpdateCommand = CType(cmdBODBC.GetUpdateCommand, ICloneable).Clone
+               m_DtaOdbc.DeleteCommand = CType(cmdBODBC.GetDeleteCommand, ICloneable).Clone
                With m_DtaOdbc
                   Dim s1 As String = .InsertCommand.CommandText
                   Dim s2 As String = .UpdateCommand.CommandText
@@ -378,13 +375,14 @@ Public Class BDataTable
                   .DeleteCommand.CommandText = s3
                   .UpdateCommand.CommandText = s2
                   .InsertCommand.CommandText = s1
+                  .InsertCommand.UpdatedRowSource = UpdateRowSource.FirstReturnedRecord
 
                End With
             Case eDataProvider.OLEDB_PROVIDER
                CmdB = New OleDb.OleDbCommandBuilder(m_Dta)
-               m_Dta.InsertCommand = CmdB.GetInsertCommand
-               m_Dta.UpdateCommand = CmdB.GetUpdateCommand
-               m_Dta.DeleteCommand = CmdB.GetDeleteCommand
+               m_Dta.InsertCommand = CType(CmdB.GetInsertCommand, ICloneable).Clone
+               m_Dta.UpdateCommand = CType(CmdB.GetUpdateCommand, ICloneable).Clone
+               m_Dta.DeleteCommand = CType(CmdB.GetDeleteCommand, ICloneable).Clone
                With m_Dta
                   Dim s1 As String = .InsertCommand.CommandText
                   Dim s2 As String = .UpdateCommand.CommandText
@@ -393,12 +391,13 @@ Public Class BDataTable
                   .DeleteCommand.CommandText = s3
                   .UpdateCommand.CommandText = s2
                   .InsertCommand.CommandText = s1
+                  .InsertCommand.UpdatedRowSource = UpdateRowSource.FirstReturnedRecord
                End With
             Case eDataProvider.SQL_OLEDB_PROVIDER
                CmdBSQL = New SqlCommandBuilder(m_DtaSQL)
-               m_DtaSQL.InsertCommand = CmdBSQL.GetInsertCommand
-               m_DtaSQL.UpdateCommand = CmdBSQL.GetUpdateCommand
-               m_DtaSQL.DeleteCommand = CmdBSQL.GetDeleteCommand
+               m_DtaSQL.InsertCommand = CType(CmdBSQL.GetInsertCommand, ICloneable).Clone
+               m_DtaSQL.UpdateCommand = CType(CmdBSQL.GetUpdateCommand, ICloneable).Clone
+               m_DtaSQL.DeleteCommand = CType(CmdBSQL.GetDeleteCommand, ICloneable).Clone
                With m_DtaSQL
                   Dim s1 As String = .InsertCommand.CommandText
                   Dim s2 As String = .UpdateCommand.CommandText
@@ -407,6 +406,7 @@ Public Class BDataTable
                   .DeleteCommand.CommandText = s3
                   .UpdateCommand.CommandText = s2
                   .InsertCommand.CommandText = s1
+                  .InsertCommand.UpdatedRowSource = UpdateRowSource.FirstReturnedRecord
                End With
          End Select
          Return True
@@ -471,6 +471,30 @@ Public Class BDataTable
       Catch ex As Exception
          m_Cnn.AddExeception(ex, False)
          Return Command
+      End Try
+   End Function
+   ''' <summary>
+   ''' Runs the adapter's Update. With sWhere the update command takes the caller's WHERE for this call
+   ''' only; positional parameters (?) past those the new text uses belong to the builder's WHERE and
+   ''' are left out meanwhile. A later call without sWhere uses the builder's row test again.
+   ''' </summary>
+   Private Function EseguiUpdate(ByVal Dta As Common.DbDataAdapter, ByVal Cmd As Common.DbCommand, ByVal sWhere As String) As Integer
+      If Cmd Is Nothing OrElse sWhere = "" Then Return Dta.Update(Me)
+      Dim Testo As String = Cmd.CommandText
+      Dim Parametri(Cmd.Parameters.Count - 1) As Common.DbParameter
+      Cmd.Parameters.CopyTo(Parametri, 0)
+      Try
+         Cmd.CommandText = UpgradeUpdateCommand(sWhere, Testo)
+         If Cmd.CommandText.Contains("?") Then
+            While Cmd.Parameters.Count > Cmd.CommandText.Split("?"c).Length - 1
+               Cmd.Parameters.RemoveAt(Cmd.Parameters.Count - 1)
+            End While
+         End If
+         Return Dta.Update(Me)
+      Finally
+         Cmd.CommandText = Testo
+         Cmd.Parameters.Clear()
+         Cmd.Parameters.AddRange(Parametri)
       End Try
    End Function
    Private Function UpgradeInsertCommand(ByVal Command As String) As String

@@ -84,30 +84,36 @@ Public Class DataTests
 
         cnn.ApriDatabase()
         Dim dt As BDataTable = cnn.ApriDT("SELECT * FROM " & t, False)
+        ' Another connection takes ID 4, so the table's own counter and the server's differ.
+        Sql("INSERT INTO " & t & " (Descrizione, Importo) VALUES ('Altro', 1)")
         Dim nuova As DataRow = dt.NewRow()
         nuova("Descrizione") = "Nuovo"
         nuova("Importo") = 5
         dt.Rows.Add(nuova)
-        dt.Update()
-        Assert.Equal(4, CInt(nuova("ID")))
+        Assert.Equal(1, dt.Update())
+        Assert.Equal(5, CInt(nuova("ID")))
 
-        dt.Rows(0)("Importo") = 11
-        dt.Update()
+        ' Row 2 changed elsewhere: only the caller's WHERE still finds it.
+        Sql("UPDATE " & t & " SET Importo = 99 WHERE ID = 2")
         dt.Rows(1)("Descrizione") = "Cambiato"
         dt.Update("WHERE ID = 2")
+        dt.Rows(0)("Importo") = 11
+        nuova("Importo") = 6
+        Assert.Equal(2, dt.Update())
         dt.Rows(2).Delete()
         dt.Update()
         cnn.ChiudiDatabase()
 
         Assert.Equal(11, cnn.DammiCampoTbl("Importo", t, "ID = 1", NothingValue:=0))
         Assert.Equal("Cambiato", cnn.DammiCampoTbl("Descrizione", t, "ID = 2", NothingValue:=""))
-        Assert.Equal(3, cnn.DammiCampoTbl("COUNT(*)", t, "", NothingValue:=0))
+        Assert.Equal(6, cnn.DammiCampoTbl("Importo", t, "ID = 5", NothingValue:=0))
+        Assert.Equal(4, cnn.DammiCampoTbl("COUNT(*)", t, "", NothingValue:=0))
 
-        Sql("INSERT INTO " & t & " (Descrizione, Importo) VALUES ('Quinto', 1)")
+        Sql("INSERT INTO " & t & " (Descrizione, Importo) VALUES ('Sesto', 1)")
         ro.Reload(cnn)
-        Assert.Equal(4, ro.Rows.Count)
+        Assert.Equal(5, ro.Rows.Count)
         Dim dv As DataView = cnn.ApriDV("SELECT * FROM " & t & " ORDER BY ID")
-        Assert.Equal(4, dv.Count)
+        Assert.Equal(5, dv.Count)
         Assert.False(dv.AllowEdit)
     End Sub
 
