@@ -73,7 +73,7 @@ Public Class BFtpItem
         End If
 
         Me.Data = CDataFTP(DataString.Trim)
-        Me.Type = BGlobal.BGlobal.PrendiNumero(TypeString)
+        If PermissionString.StartsWith("d") Then Me.Type = eTypeItem.DIRECTORY Else Me.Type = eTypeItem.FILE
         Me.Name = NameString
         Me.Size = BGlobal.BGlobal.PrendiNumero(SizeString)
         Me.Permission = PermissionString
@@ -100,8 +100,10 @@ Public Class BFtpItem
             Dim Year As Integer = Globalization.CultureInfo.InvariantCulture.Calendar.ToFourDigitYear(CInt(YearString))
             Return New Date(Year, MonthString, DayString, Hour, MinuteString, 0)
         Else
-            ' This format carries no year, so the current one is prefixed. The server writes English
-            ' month names, so the text is parsed with the invariant culture.
+            ' "Sep 25 06:17" carries no year, so the current one is prefixed; "Feb 15  2015", for
+            ' anything older than six months, carries its own in place of the time. The server writes
+            ' English month names, so the text is parsed with the invariant culture.
+            If Not sData.Contains(":") Then Return Date.Parse(sData, Globalization.CultureInfo.InvariantCulture)
             Return Date.Parse(Date.Now.Year & " " & sData, Globalization.CultureInfo.InvariantCulture)
         End If
     End Function

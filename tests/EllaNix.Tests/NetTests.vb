@@ -23,12 +23,21 @@ Public Class NetTests
         Dim ftp As BFtp = NuovoFtp()
         Assert.True(ftp.Upload(New BFile(locali(0)), ""))
         Assert.True(ftp.Upload(New BFile(locali(1)), ""))
+        ' On the server's disk: a folder holding a folder (link count 3), a file older than six months.
+        Dim home As String = IO.Path.Combine(Env("ELLANIX_WORK"), "ftp")
+        IO.Directory.CreateDirectory(IO.Path.Combine(home, "cartella", "sotto"))
+        IO.File.SetLastWriteTime(IO.Path.Combine(home, "b.txt"), #2/15/2015 10:00:00 AM#)
 
         Assert.True(ftp.Read())
+        Assert.Equal(3, ftp.Items.Count)
         Dim a As BFtpItem = ftp.Items.Single(Function(i) i.Name = "a.txt")
         Assert.Equal(18, a.Size)
         Assert.Equal(BFtpItem.eTypeItem.FILE, a.Type)
         Assert.Equal(Date.Today, a.Data.Date)
+        Dim b As BFtpItem = ftp.Items.Single(Function(i) i.Name = "b.txt")
+        Assert.Equal(BFtpItem.eTypeItem.FILE, b.Type)
+        Assert.Equal(#2/15/2015#, b.Data)
+        Assert.Equal(BFtpItem.eTypeItem.DIRECTORY, ftp.Items.Single(Function(i) i.Name = "cartella").Type)
         Assert.Equal(18, ftp.GetFileSize("a.txt"))
 
         Dim scaricato As BFile = ftp.Download(a)
@@ -37,6 +46,7 @@ Public Class NetTests
 
         Assert.True(ftp.DeleteFile("a.txt"))
         Assert.True(ftp.DeleteFile("b.txt"))
+        IO.Directory.Delete(IO.Path.Combine(home, "cartella"), True)
         Assert.True(ftp.Read())
         Assert.Empty(ftp.Items)
         Assert.Null(ftp.ExceptionList)

@@ -305,12 +305,12 @@ Namespace BNet.BSocial
             End Set
         End Property
 
-        Private _picture As PictureDataFacebook
-        Public Property picture() As PictureDataFacebook
+        Private _picture As PictureFacebook
+        Public Property picture() As PictureFacebook
             Get
                 Return _picture
             End Get
-            Set(ByVal Value As PictureDataFacebook)
+            Set(ByVal Value As PictureFacebook)
                 _picture = Value
             End Set
         End Property
