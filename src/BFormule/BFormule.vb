@@ -159,11 +159,11 @@ Namespace BFormule
 
         Public Sub New(ByVal Exp As String)
             ' Expression keeps the form with a space between AND/OR and a parenthesis, which is
-            ' the form GetCongunzione searches. Decompini works on the uppercased raw text.
+            ' the form Decompini splits and GetCongunzione searches.
             Expression = CorreggiExpression(Exp)
             IsWrongExpression = False
             Congunzione = BCondition.eCongiunzione.NESSUNA
-            Decompini(Exp.ToUpper)
+            Decompini(Expression)
         End Sub
         Public Property Expression As String
         Public Property IsWrongExpression As Boolean
@@ -294,7 +294,7 @@ Namespace BFormule
             Return -1
         End Function
         ''' <summary>
-        ''' A group takes the first AND/OR after it in the parent text, or failing that the first
+        ''' A group takes the first AND/OR after it in the parent text, or failing that the nearest
         ''' one before it. A group not found in Expression gets NESSUNA.
         ''' </summary>
         Private Function GetCongunzione(ByVal Exp As String) As BCondition.eCongiunzione
@@ -304,9 +304,9 @@ Namespace BFormule
             If Ind <> -1 Then
                 Rem1 = Me.Expression.ToUpper.Substring(0, Ind)
                 Rem2 = Me.Expression.ToUpper.Substring(Ind + Exp.Length)
-                If Rem2.IndexOf(" AND ") <> -1 Then Return BCondition.eCongiunzione.And
-                If Rem2.IndexOf(" OR ") <> -1 Then Return BCondition.eCongiunzione.Or
-                If Rem1.IndexOf(" AND ") <> -1 Then Return BCondition.eCongiunzione.And
+                Dim Cong As String = ""
+                If GetNextIndexCondition(Rem2, Cong) <> -1 Then Return If(Cong = " AND ", BCondition.eCongiunzione.And, BCondition.eCongiunzione.Or)
+                If Rem1.LastIndexOf(" AND ") > Rem1.LastIndexOf(" OR ") Then Return BCondition.eCongiunzione.And
                 If Rem1.IndexOf(" OR ") <> -1 Then Return BCondition.eCongiunzione.Or
                 Return BCondition.eCongiunzione.NESSUNA
             Else

@@ -1014,11 +1014,14 @@ Namespace BGlobal
                                         Radice = Parola.Substring(0, Parola.Length - 2)
                                         Desinenza = "A"
                                     Else
+                                        Radice = Parola
                                         Desinenza = ""
                                     End If
                                 Case "T"
+                                    Radice = Parola
                                     Desinenza = "S"
                                 Case Else
+                                    Radice = Parola
                                     Desinenza = ""
                             End Select
                         End If

@@ -142,6 +142,9 @@ Public Class GlobalTests
         Assert.Equal("Banche", BGlobal.Plurale("Banca"))
         Assert.Equal("Famiglie", BGlobal.Plurale("Famiglia"))
         Assert.Equal("Fornitori", BGlobal.Plurale("Fornitore"))
+        Assert.Equal("Tickets", BGlobal.Plurale("Ticket"))
+        Assert.Equal("Film", BGlobal.Plurale("Film"))
+        Assert.Equal("Bar", BGlobal.Plurale("Bar"))
         Assert.Equal("Articolo", BGlobal.Singolare("Articoli"))
         Assert.Equal("Banca", BGlobal.Singolare("Banche"))
         Assert.Equal("Utente", BGlobal.Singolare("Utenti"))
@@ -193,6 +196,16 @@ Public Class GlobalTests
         Assert.Equal(BCondition.eCongiunzione.And, due.SubExpressions(0).Congunzione)
         Assert.Equal({"A UGUALE 1 OR", "B UGUALE 2 NESSUNA"}, due.SubExpressions(0).Conditions.Select(AddressOf Leggi))
         Assert.Equal("C UGUALE 3 NESSUNA", Leggi(due.SubExpressions(1).Conditions.Single()))
+
+        ' No blanks around the parentheses; a group takes the nearest link after it, else before it.
+        Dim attaccato As New BExpressions("(A=1)AND(B=2)")
+        Assert.Null(attaccato.Conditions)
+        Assert.Equal({"A UGUALE 1 NESSUNA", "B UGUALE 2 NESSUNA"}, attaccato.SubExpressions.Select(Function(g) Leggi(g.Conditions.Single())))
+        Assert.Equal("X UGUALE 0 OR", Leggi(New BExpressions("X=0 OR(Y=1)").Conditions.Single()))
+        Dim primo As New BExpressions("(A = 1) OR B = 2 AND C = 3")
+        Assert.Equal(BCondition.eCongiunzione.Or, primo.SubExpressions.Single().Congunzione)
+        Assert.Equal({"B UGUALE 2 AND", "C UGUALE 3 NESSUNA"}, primo.Conditions.Select(AddressOf Leggi))
+        Assert.Equal(BCondition.eCongiunzione.Or, New BExpressions("A = 1 AND B = 2 OR (C = 3)").SubExpressions.Single().Congunzione)
 
         Dim errata As New BExpressions("A = 1 AND (B = 2")
         Assert.True(errata.IsWrongExpression)
