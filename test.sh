@@ -5,12 +5,18 @@ set -euo pipefail
 cd "$(dirname "$0")"
 ROOT=$(pwd)
 
-PKGS="mono-devel libgdiplus unixodbc odbc-mariadb mariadb-server zip unzip gcc openssl vsftpd python3-aiosmtpd"
+PKGS="locales mono-devel libgdiplus unixodbc odbc-mariadb mariadb-server zip unzip gcc openssl vsftpd python3-aiosmtpd"
 MISSING=""
 for p in $PKGS; do dpkg -s "$p" >/dev/null 2>&1 || MISSING="$MISSING $p"; done
 if [ -n "$MISSING" ]; then
   apt-get update -qq
   DEBIAN_FRONTEND=noninteractive apt-get install -y -qq $MISSING >/dev/null
+fi
+
+# The it_IT.UTF-8 locale: without it Mono's default encoding is US-ASCII and accents are lost
+if ! locale -a 2>/dev/null | grep -qi '^it_IT\.utf-\?8$'; then
+  grep -q '^it_IT.UTF-8 UTF-8' /etc/locale.gen || echo 'it_IT.UTF-8 UTF-8' >> /etc/locale.gen
+  locale-gen >/dev/null
 fi
 
 WORK=$(mktemp -d /tmp/ellanix.XXXXXX)

@@ -17,11 +17,12 @@ Public Class BINI
     ByVal lpFileName As String) _
     As Integer
 
+    ' The four strings are input only: LPTStr keeps the Auto character set and drops the copy back.
     Private Declare Auto Function WritePrivateProfileString Lib "kernel32.dll" _
-    (ByVal lpApplicationName As String, _
-    ByVal lpKeyName As String, _
-    ByVal lpString As String, _
-    ByVal lpFileName As String) _
+    (<MarshalAs(UnmanagedType.LPTStr)> ByVal lpApplicationName As String, _
+    <MarshalAs(UnmanagedType.LPTStr)> ByVal lpKeyName As String, _
+    <MarshalAs(UnmanagedType.LPTStr)> ByVal lpString As String, _
+    <MarshalAs(UnmanagedType.LPTStr)> ByVal lpFileName As String) _
     As Integer
 
     Public Shared Function Leggi( _

@@ -1,7 +1,8 @@
 /*
  * Stand-in for the two Windows kernel32.dll profile functions that BINI declares
  * (GetPrivateProfileString, WritePrivateProfileString), for machines without Windows.
- * Mono reaches it through the dllmap in src/EllaNix.dll.config. Strings are 8-bit (UTF-8).
+ * Mono reaches it through the dllmap in src/EllaNix.dll.config. Strings are 8-bit (UTF-8);
+ * GetPrivateProfileString returns the number of characters copied, as Windows does.
  * Sections and keys match without regard to case; values are trimmed of blanks.
  */
 #include <ctype.h>
@@ -82,9 +83,12 @@ int GetPrivateProfileString(const char *app, const char *key, const char *def,
     }
     len = (int)strlen(found);
     if (len > size - 1) len = size - 1;
+    while (len > 0 && (found[len] & 0xC0) == 0x80) len--;           /* cut on a character boundary */
     memcpy(ret, found, len);
     ret[len] = 0;
     if (n >= 0) free_lines(lines, n);
+    /* As Windows does, the count is in characters: UTF-8 continuation bytes are not counted. */
+    for (n = len; n > 0; n--) if ((ret[n - 1] & 0xC0) == 0x80) len--;
     return len;
 }
 

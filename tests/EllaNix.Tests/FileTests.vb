@@ -7,7 +7,7 @@ Public Class FileTests
     <Fact>
     Sub DelimitedFileToTableAndBack()
         Dim path As String = TempFile(".csv")
-        IO.File.WriteAllText(path, "Codice;Nome;Citta" & vbCrLf & "1;Rossi;Roma" & vbCrLf & ";Bianchi;" & vbCrLf)
+        IO.File.WriteAllText(path, "Codice;Nome;Citta" & vbCrLf & "1;Rossi;Forlì" & vbCrLf & ";Bianchi;" & vbCrLf)
         Dim cnn As New BConnection()
         Try
             Dim dt As BDataTable = cnn.ApriDT(path, ";")
@@ -19,10 +19,10 @@ Public Class FileTests
             Assert.True(f.Exist)
             Assert.Equal(0, cnn.ApriDT(f, ";", True).Rows.Count)
             Dim conEncoding As BDataTable = cnn.ApriDT(f, ";", False, Text.Encoding.UTF8)
-            Assert.Equal("Roma", conEncoding.Rows(0)("Citta"))
+            Assert.Equal("Forlì", conEncoding.Rows(0)("Citta"))
 
             Assert.Null(cnn.ScriviFile(dt, path, "|"))
-            Assert.Equal({"1|Rossi|Roma", "|Bianchi|"}, IO.File.ReadAllLines(path))
+            Assert.Equal({"1|Rossi|Forlì", "|Bianchi|"}, IO.File.ReadAllLines(path))
         Finally
             IO.File.Delete(path)
         End Try

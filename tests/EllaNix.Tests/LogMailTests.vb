@@ -126,6 +126,7 @@ Public Class LogMailTests
     Sub DatabaseMailNeedsSqlServer()
         Dim smtp As New BSMTP(New BSenderMailConfig() With {.SenderType = BSenderMailConfig.eSenderType.eSQLSERVER, .Username = "mittente@ellanix.it"})
         smtp.ActiveDBMail()
+        Assert.Null(smtp.ExceptionList)
         Assert.False(smtp.StateDBMail())
         Assert.False(smtp.CreaProfiloDBMail())
         Assert.False(smtp.EliminaProfiloDBMail())

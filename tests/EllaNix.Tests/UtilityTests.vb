@@ -11,10 +11,12 @@ Public Class UtilityTests
             BINI.Scrivi(ini, "Database", "Nome", "contabilita")
             BINI.Scrivi(ini, "Posta", "Porta", "25")
             BINI.Scrivi(ini, "Database", "Server", "srv2")
+            BINI.Scrivi(ini, "Sede", "Citta", "Forlì")
+            Assert.Equal("Forlì", BINI.Leggi(ini, "Sede", "Citta"))
             Assert.Equal("srv2", BINI.Leggi(ini, "Database", "Server"))
             Assert.Equal("contabilita", BINI.Leggi(ini, "database", "NOME"))
             Assert.Equal("25", BINI.Leggi(ini, "Posta", "Porta"))
-            Assert.Equal({"[Database]", "Server=srv2", "Nome=contabilita", "[Posta]", "Porta=25"}, IO.File.ReadAllLines(ini))
+            Assert.Equal({"[Database]", "Server=srv2", "Nome=contabilita", "[Posta]", "Porta=25", "[Sede]", "Citta=Forlì"}, IO.File.ReadAllLines(ini))
             Assert.StartsWith("Impossibile eseguire l'operazione", Assert.Throws(Of Exception)(Function() BINI.Leggi(ini, "Posta", "Manca")).Message)
             Dim manca As String = ini & ".manca"
             Assert.Equal("Impossibile trovare il file " & manca, Assert.Throws(Of Exception)(Function() BINI.Leggi(manca, "Posta", "Porta")).Message)
