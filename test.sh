@@ -97,7 +97,10 @@ export ELLANIX_RAR="$ROOT/stubs/rar/rar"
 
 # Windows event log (BLogTracer) through Mono's local event log
 export MONO_EVENTLOG_TYPE="local:$WORK/eventlog"
-export LANG=it_IT.UTF-8 DOTNET_CLI_UI_LANGUAGE=en MONO_IOMAP=all
+# Mono sets the process's C locale from LANG; with an Italian LC_NUMERIC the MariaDB ODBC driver
+# sends decimal parameters with a comma ("10,50"), which the server cuts to 10. A Windows program
+# keeps the C runtime's "C" numbers, so LC_NUMERIC=C; the .NET culture stays it-IT.
+export LANG=it_IT.UTF-8 LC_NUMERIC=C DOTNET_CLI_UI_LANGUAGE=en MONO_IOMAP=all
 export ELLANIX_WORK="$WORK"
 
 dotnet test tests/EllaNix.Tests "$@"
