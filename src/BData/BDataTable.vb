@@ -409,6 +409,10 @@ Public Class BDataTable
                   .InsertCommand.UpdatedRowSource = UpdateRowSource.FirstReturnedRecord
                End With
          End Select
+         ' New rows number down from -1, so no local number meets one the server reads back.
+         For Each x As DataColumn In PrimaryKey
+            If x.AutoIncrement Then x.AutoIncrementSeed = -1 : x.AutoIncrementStep = -1
+         Next
          Return True
       Catch ex As Exception
          m_Cnn.AddExeception(ex, False)

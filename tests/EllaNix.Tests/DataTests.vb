@@ -90,8 +90,13 @@ Public Class DataTests
         nuova("Descrizione") = "Nuovo"
         nuova("Importo") = 5
         dt.Rows.Add(nuova)
-        Assert.Equal(1, dt.Update())
+        ' The server gives the first new row 5: a local number of the second must never be 5.
+        Dim seconda As DataRow = dt.NewRow()
+        seconda("Descrizione") = "Nuovo 2"
+        dt.Rows.Add(seconda)
+        Assert.Equal(2, dt.Update())
         Assert.Equal(5, CInt(nuova("ID")))
+        Assert.Equal(6, CInt(seconda("ID")))
 
         ' Row 2 changed elsewhere: only the caller's WHERE still finds it.
         Sql("UPDATE " & t & " SET Importo = 99 WHERE ID = 2")
@@ -107,13 +112,13 @@ Public Class DataTests
         Assert.Equal(11, cnn.DammiCampoTbl("Importo", t, "ID = 1", NothingValue:=0))
         Assert.Equal("Cambiato", cnn.DammiCampoTbl("Descrizione", t, "ID = 2", NothingValue:=""))
         Assert.Equal(6, cnn.DammiCampoTbl("Importo", t, "ID = 5", NothingValue:=0))
-        Assert.Equal(4, cnn.DammiCampoTbl("COUNT(*)", t, "", NothingValue:=0))
+        Assert.Equal(5, cnn.DammiCampoTbl("COUNT(*)", t, "", NothingValue:=0))
 
         Sql("INSERT INTO " & t & " (Descrizione, Importo) VALUES ('Sesto', 1)")
         ro.Reload(cnn)
-        Assert.Equal(5, ro.Rows.Count)
+        Assert.Equal(6, ro.Rows.Count)
         Dim dv As DataView = cnn.ApriDV("SELECT * FROM " & t & " ORDER BY ID")
-        Assert.Equal(5, dv.Count)
+        Assert.Equal(6, dv.Count)
         Assert.False(dv.AllowEdit)
     End Sub
 
