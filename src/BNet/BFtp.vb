@@ -178,6 +178,10 @@ Public Class BFtp
                 strm.Dispose()
                 strm = Nothing
             End If
+            If Not respFTP Is Nothing Then
+                respFTP.Close()
+                respFTP = Nothing
+            End If
         End Try
     End Function
     ''' <summary>
@@ -326,9 +330,12 @@ Public Class BFtp
             Dim int2 As Integer = 0
             While ftpStream.CanRead
                 Try
-                    Dim b As Byte = CByte(ftpStream.ReadByte)
-                    bufferDownload.Add(b)
+                    ' -1 is the end of the stream; a read error ends the download as a failure.
+                    Dim b As Integer = ftpStream.ReadByte
+                    If b = -1 Then Exit While
+                    bufferDownload.Add(CByte(b))
                 Catch ex As Exception
+                    Throw ex
                 End Try
                 int2 = int2 + 1
             End While

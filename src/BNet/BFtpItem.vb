@@ -37,7 +37,7 @@ Public Class BFtpItem
         Read()
     End Sub
     Private Sub Read()
-        Me.ItemSource.Replace(vbCr, "").Replace(vbLf, "")
+        Me.ItemSource = Me.ItemSource.Replace(vbCr, "").Replace(vbLf, "")
         Dim DataString As String = ""
         Dim TypeString As String = "" 'FILE o DIR per windows, Permission per server linux
         Dim NameString As String = ""

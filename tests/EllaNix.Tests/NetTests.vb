@@ -108,17 +108,42 @@ Public Class NetTests
         End Try
     End Sub
 
+    Private Function Stato(url As String) As String
+        Return Text.RegularExpressions.Regex.Match(url, "[?&]state=([^&]*)").Groups(1).Value
+    End Function
+
     <Fact>
     Sub SocialLoginUrls()
         Dim fb As New BFacebookSocialAuth("id1", "segreto", "https://app/cb")
-        Assert.Equal("https://www.facebook.com/v5.0/dialog/oauth?client_id=id1&state=1&redirect_uri=https://app/cb&scope=email", fb.GetUrlAuthentication("email"))
+        Dim url As String = fb.GetUrlAuthentication("email")
+        Assert.Equal("https://www.facebook.com/v5.0/dialog/oauth?client_id=id1&state=" & Stato(url) & "&redirect_uri=https%3a%2f%2fapp%2fcb&scope=email", url)
         Dim g As New BGoogleSocialAuth("id2", "segreto", "https://app/cb")
-        Assert.Equal("https://accounts.google.com/o/oauth2/v2/auth?scope=openid%20profile%20email&include_granted_scopes=true&state=1&redirect_uri=https://app/cb&response_type=code&client_id=id2", g.GetUrlAuthentication())
+        url = g.GetUrlAuthentication()
+        Assert.Equal("https://accounts.google.com/o/oauth2/v2/auth?scope=openid%20profile%20email&include_granted_scopes=true&state=" & Stato(url) & "&redirect_uri=https%3a%2f%2fapp%2fcb&response_type=code&client_id=id2", url)
         Assert.Contains("scope=email&", g.GetUrlAuthentication("email"))
         Dim ig As New BInstagramSocialAuth("id3", "segreto", "https://app/cb")
-        Assert.Equal("https://api.instagram.com/oauth/authorize/?client_id=id3&state=1&redirect_uri=https://app/cb&scope=user_profile", ig.GetUrlAuthentication("user_profile"))
+        url = ig.GetUrlAuthentication("user_profile")
+        Assert.Equal("https://api.instagram.com/oauth/authorize/?client_id=id3&state=" & Stato(url) & "&redirect_uri=https%3a%2f%2fapp%2fcb&scope=user_profile", url)
+        ' Each login gets a state of its own, which the callback must bring back.
+        Assert.NotEqual(Stato(url), Stato(ig.GetUrlAuthentication()))
+        Assert.True(Stato(url).Length >= 16)
+        url = ig.GetUrlAuthentication()
+        Assert.Equal(ig.State, Stato(url))
         Assert.Null(fb.GetToken(""))
         Assert.Null(g.GetToken(""))
         Assert.Null(ig.GetToken(""))
+
+        ' Kept in out-of-process session state after the token and user are read.
+        fb.Token = New BSocialToken With {.access_token = "t1"}
+        fb.User = New BSocialUser With {.id = "7", .picture = New PictureFacebook With {.data = New PictureDataFacebook With {.url = "https://img"}}}
+        Using m As New IO.MemoryStream()
+            Dim formatter As New Runtime.Serialization.Formatters.Binary.BinaryFormatter()
+            formatter.Serialize(m, fb)
+            m.Position = 0
+            Dim copia As BFacebookSocialAuth = formatter.Deserialize(m)
+            Assert.Equal("t1", copia.Token.access_token)
+            Assert.Equal("https://img", copia.User.picture.data.url)
+            Assert.Equal(fb.State, copia.State)
+        End Using
     End Sub
 End Class

@@ -18,6 +18,11 @@ Namespace BNet.BSocial
     ''' </summary>
     Public Property Token As BSocialToken
     Public Property User As BSocialUser
+    ''' <summary>
+    ''' The unguessable state sent by the last GetUrlAuthentication: the caller checks that the
+    ''' callback brings back this same value before it passes the code to GetToken.
+    ''' </summary>
+    Public Property State As String
     '
     Public Sub New(ByVal IDClient As String, ByVal ClientSercret As String, ByVal CallbackUrl As String)
         ' Values are stored as given, with no validation.
@@ -30,6 +35,13 @@ Namespace BNet.BSocial
     ''' </summary>
     ''' <remarks></remarks>
     Public MustOverride Function GetUrlAuthentication(Optional ByVal scope As String = "") As String
+    ''' <summary>
+    ''' A new state for one login, kept in State.
+    ''' </summary>
+    Protected Function NuovoState() As String
+        Me.State = Guid.NewGuid().ToString("N")
+        Return Me.State
+    End Function
     ''' <summary>
     ''' Richiediamo il token dato il code ottenuto in autenticazione
     ''' </summary>

@@ -3,7 +3,7 @@ Imports Newtonsoft.Json
 
 Namespace BNet.BSocial
 
-    Public Class BFacebookSocialAuth
+    <Serializable()> Public Class BFacebookSocialAuth
         Inherits BBaseSocialAuth
 
         Public Sub New(ByVal IDClient As String, ByVal ClientSercret As String, ByVal CallbackUrl As String)
@@ -12,9 +12,9 @@ Namespace BNet.BSocial
 
         Public Overrides Function GetUrlAuthentication(Optional ByVal scope As String = "") As String
             Dim url_google As String = "https://www.facebook.com/v5.0/dialog/oauth"
-            Dim state As String = "1"
+            Dim state As String = Me.NuovoState()
 
-            Return String.Format("{0}?client_id={1}&state={2}&redirect_uri={3}&scope={4}", url_google, Me.IDClient, state, Me.CallbackUrl, scope)
+            Return String.Format("{0}?client_id={1}&state={2}&redirect_uri={3}&scope={4}", url_google, Me.IDClient, state, HttpUtility.UrlEncode(Me.CallbackUrl), scope)
         End Function
 
         Public Overrides Function GetToken(ByVal code As String) As BSocialToken
@@ -23,10 +23,10 @@ Namespace BNet.BSocial
             If code = "" Then
                 Return Nothing
             Else
-                Dim post = "code=" & code & "&" & _
-                           "client_id=" & Me.IDClient & "&" & _
-                           "client_secret=" & Me.SecretClient & "&" & _
-                           "redirect_uri=" & Me.CallbackUrl
+                Dim post = "code=" & HttpUtility.UrlEncode(code) & "&" & _
+                           "client_id=" & HttpUtility.UrlEncode(Me.IDClient) & "&" & _
+                           "client_secret=" & HttpUtility.UrlEncode(Me.SecretClient) & "&" & _
+                           "redirect_uri=" & HttpUtility.UrlEncode(Me.CallbackUrl)
 
                 Dim data As String = BHttp.Post(url_token, post)
 
@@ -58,7 +58,7 @@ Namespace BNet.BSocial
                 Dim url_logout As String = "https://graph.facebook.com/v5.0/" & Me.User.id & "/permissions?" & _
                     "access_token=" & Me.Token.access_token
 
-                BHttp.BDelete(url_logout)
+                If BHttp.BDelete(url_logout).Result Is Nothing Then Return False
                 Return True
             Catch ex As Exception
                 Return False
@@ -68,7 +68,7 @@ Namespace BNet.BSocial
 
     End Class
 
-    Public Class BGoogleSocialAuth
+    <Serializable()> Public Class BGoogleSocialAuth
         Inherits BBaseSocialAuth
 
         Public Sub New(ByVal IDClient As String, ByVal ClientSercret As String, ByVal CallbackUrl As String)
@@ -78,7 +78,7 @@ Namespace BNet.BSocial
         Public Overrides Function GetUrlAuthentication(Optional ByVal scope As String = "") As String
             Dim url_google As String = "https://accounts.google.com/o/oauth2/v2/auth"
             Dim scope_google As String = "openid%20profile%20email"
-            Dim state As String = "1"
+            Dim state As String = Me.NuovoState()
             Dim response_type As String = "code"
             Dim include_granted_scopes As String = "true"
 
@@ -87,7 +87,7 @@ Namespace BNet.BSocial
             End If
 
             Return String.Format("{0}?scope={1}&include_granted_scopes={2}&state={3}&redirect_uri={4}&response_type={5}&client_id={6}", _
-                                 url_google, scope_google, include_granted_scopes, state, Me.CallbackUrl, response_type, Me.IDClient)
+                                 url_google, scope_google, include_granted_scopes, state, HttpUtility.UrlEncode(Me.CallbackUrl), response_type, Me.IDClient)
         End Function
 
         Public Overrides Function GetToken(ByVal code As String) As BSocialToken
@@ -96,10 +96,10 @@ Namespace BNet.BSocial
             If code = "" Then
                 Return Nothing
             Else
-                Dim post = "code=" & code & "&" & _
-                           "client_id=" & Me.IDClient & "&" & _
-                           "client_secret=" & Me.SecretClient & "&" & _
-                           "redirect_uri=" & Me.CallbackUrl & "&" & _
+                Dim post = "code=" & HttpUtility.UrlEncode(code) & "&" & _
+                           "client_id=" & HttpUtility.UrlEncode(Me.IDClient) & "&" & _
+                           "client_secret=" & HttpUtility.UrlEncode(Me.SecretClient) & "&" & _
+                           "redirect_uri=" & HttpUtility.UrlEncode(Me.CallbackUrl) & "&" & _
                            "grant_type=authorization_code"
 
                 Dim data As String = BHttp.Post(url_token, post)
@@ -132,7 +132,7 @@ Namespace BNet.BSocial
             Try
                 Dim url_logout As String = "https://accounts.google.com/o/oauth2/revoke"
 
-                Dim post = "token=" & token
+                Dim post = "token=" & HttpUtility.UrlEncode(token)
 
                 Dim data As String = BHttp.Post(url_logout, post)
 
@@ -145,7 +145,7 @@ Namespace BNet.BSocial
 
     End Class
 
-    Public Class BInstagramSocialAuth
+    <Serializable()> Public Class BInstagramSocialAuth
         Inherits BBaseSocialAuth
 
         Public Sub New(ByVal IDClient As String, ByVal ClientSercret As String, ByVal CallbackUrl As String)
@@ -155,9 +155,9 @@ Namespace BNet.BSocial
         Public Overrides Function GetUrlAuthentication(Optional ByVal scope As String = "") As String
             Dim url_instagram As String = "https://api.instagram.com/oauth/authorize/"
 
-            Dim state As String = "1"
+            Dim state As String = Me.NuovoState()
 
-            Return String.Format("{0}?client_id={1}&state={2}&redirect_uri={3}&scope={4}", url_instagram, Me.IDClient, state, Me.CallbackUrl, scope)
+            Return String.Format("{0}?client_id={1}&state={2}&redirect_uri={3}&scope={4}", url_instagram, Me.IDClient, state, HttpUtility.UrlEncode(Me.CallbackUrl), scope)
         End Function
 
         Public Overrides Function GetToken(ByVal code As String) As BSocialToken
@@ -166,10 +166,10 @@ Namespace BNet.BSocial
             If code = "" Then
                 Return Nothing
             Else
-                Dim post = "code=" & code & "&" & _
-                           "client_id=" & Me.IDClient & "&" & _
-                           "client_secret=" & Me.SecretClient & "&" & _
-                           "redirect_uri=" & Me.CallbackUrl
+                Dim post = "code=" & HttpUtility.UrlEncode(code) & "&" & _
+                           "client_id=" & HttpUtility.UrlEncode(Me.IDClient) & "&" & _
+                           "client_secret=" & HttpUtility.UrlEncode(Me.SecretClient) & "&" & _
+                           "redirect_uri=" & HttpUtility.UrlEncode(Me.CallbackUrl)
 
                 Dim data As String = BHttp.Post(url_token, post)
 
@@ -199,7 +199,7 @@ Namespace BNet.BSocial
                 Dim url_logout As String = "https://graph.instagram.com/v5.0/" & Me.User.id & "/permissions?" & _
                     "access_token=" & Me.Token.access_token
 
-                BHttp.BDelete(url_logout)
+                If BHttp.BDelete(url_logout).Result Is Nothing Then Return False
                 Return True
             Catch ex As Exception
                 Return False
@@ -209,7 +209,7 @@ Namespace BNet.BSocial
 
     End Class
 
-    Public Class BSocialToken
+    <Serializable()> Public Class BSocialToken
 
         Private _access_token As String
         Public Property access_token() As String
@@ -263,7 +263,7 @@ Namespace BNet.BSocial
 
     End Class
 
-    Public Class BSocialUser
+    <Serializable()> Public Class BSocialUser
 
         Private _id As String
         Public Property id() As String
@@ -317,7 +317,7 @@ Namespace BNet.BSocial
 
     End Class
 
-    Public Class PictureFacebook
+    <Serializable()> Public Class PictureFacebook
         Private _data As PictureDataFacebook
         Public Property data() As PictureDataFacebook
             Get
@@ -330,7 +330,7 @@ Namespace BNet.BSocial
 
     End Class
 
-    Public Class PictureDataFacebook
+    <Serializable()> Public Class PictureDataFacebook
         Private _height As String
         Public Property height() As String
             Get
