@@ -824,13 +824,14 @@ Namespace BBaseClass
                     Me.Elaboration()
                 End If
             Catch ex As Exception
+                BLog.BLogTracer.WriteLog(BEnumerations.eSeverity.ERROR, Me.ServiceNameFull, ex.Source & ":" & ex.Message, Me.ConfigLog, 0)
             Finally
                 BLog.BLogTracer.WriteLog(BEnumerations.eSeverity.DEBUG, Me.ServiceNameFull, "Finished elaboration " + Now.TimeOfDay.ToString("hh\:mm\:ss"), Me.ConfigLog, 0)
                 Me.m_IsExecuting = False
                 RaiseEvent ElaborationFinished(Me, Now.TimeOfDay)
                 ' The timer restarts only after ElaborationFinished, so the next run comes one
-                ' full Interval after this one ends.
-                Me.TmrDebug.Start()
+                ' full Interval after this one ends; a stopped service starts no new run.
+                If Not Me.m_Stopped Then Me.TmrDebug.Start()
             End Try
 
         End Sub

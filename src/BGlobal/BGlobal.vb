@@ -715,7 +715,7 @@ Namespace BGlobal
         ''' <remarks></remarks>
         Public Function GetFileName(ByVal Path As String) As String
             Dim P As String() = Path.Replace("/", "\").Split("\")
-            If Not P Is Nothing AndAlso P.Count > 1 Then
+            If Not P Is Nothing AndAlso P.Count > 0 Then
                 Return P(P.Count - 1)
             Else
                 Return ""
@@ -749,7 +749,7 @@ Namespace BGlobal
         Public Function GetRelativeUrl(ByVal url As String, Optional ByVal PrefixUrl As String = "~/", Optional ByVal EmptyValue As String = "#") As String
             If url = "" Then Return EmptyValue
             'Se nella Stringa è già presente il prefisso ritorna la stringa pura
-            If url.Length > 2 AndAlso url.Substring(0, 2) = PrefixUrl Then Return url
+            If url.Length > PrefixUrl.Length AndAlso url.StartsWith(PrefixUrl) Then Return url
             'Se non è presente lo aggiunge
             url = PrefixUrl & url
             'Elimina il doppio slash
@@ -1106,6 +1106,7 @@ Namespace BGlobal
                                 Case "E"
                                     Desinenza = "A"
                                 Case Else
+                                    Radice = Parola
                                     Desinenza = ""
                             End Select
                         End If
@@ -1184,6 +1185,8 @@ Namespace BGlobal
                 End If
                 Lunghezza += 1
             Next
+            ' The first word, when it starts in lower case, is what is left before the capitals.
+            If Lunghezza > 1 Then Parti.Add(Testo.Substring(0, Lunghezza - 1))
             If Parti.Count = 0 Then Parti.Add(Testo)
             Return Parti
         End Function
@@ -1227,7 +1230,7 @@ Namespace BGlobal
                 If IsDBNull(Valore) Then Return 1
                 Return CLng(Valore) + 1
             Catch ex As Exception
-                Return 1
+                Throw ex
             End Try
         End Function
 
@@ -1254,7 +1257,7 @@ Namespace BGlobal
                 If Risultato IsNot Nothing AndAlso CInt(Risultato) > 0 Then Return True
                 Return False
             Catch ex As Exception
-                Return False
+                Throw ex
             End Try
         End Function
 #End Region

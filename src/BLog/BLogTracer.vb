@@ -153,10 +153,10 @@ Public Module BLogTracer
 
                 RecordLog = Date.Now.ToString() & "[" & Severity.ToString.ToUpper & "]:  " & Source & " - " & Message
 
-                ScriviFile(PathFileEvents, RecordLog, IO.FileMode.Append)
+                If ScriviFile(PathFileEvents, RecordLog, IO.FileMode.Append) = False Then Return False
                 If WriteOnlyFileEvents = False Then
                     If Severity = eSeverity.ERROR Then
-                        ScriviFile(PathFileErrors, RecordLog, IO.FileMode.Append)
+                        If ScriviFile(PathFileErrors, RecordLog, IO.FileMode.Append) = False Then Return False
                     End If
                 End If
 

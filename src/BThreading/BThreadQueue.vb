@@ -97,7 +97,8 @@ Public Class BThreadQueue
                 End While
             End If
         Catch ex As Exception
-
+            ' A task that cannot be taken or started is the caller's to know of.
+            Throw ex
         End Try
     End Sub
 

@@ -19,10 +19,10 @@ Public MustInherit Class BThreadWrapperBase
 
     Private m_Nome As String
     ''' <summary>
-    ''' Left unset, this is the enum's zero value, ThreadPriority.Lowest, and StartThread applies
-    ''' it.
+    ''' Left unset, this is ThreadPriority.Normal, a new thread's own priority, and StartThread
+    ''' applies it.
     ''' </summary>
-    Private m_Priority As System.Threading.ThreadPriority
+    Private m_Priority As System.Threading.ThreadPriority = Threading.ThreadPriority.Normal
     Private m_IsBackground As Boolean = False
     Private m_SleepTimeout As Integer = 100
 

@@ -29,10 +29,10 @@ Namespace BUtility
         ''' </remarks>
         Public Sub New(ByVal FileZip As String, ByVal PathFileRarExe As String)
             Dim posPuntoEstensione As Integer
-            ' Replaces the text after the last dot: "report.txt" gives "report.zip", and "report"
-            ' gives "report.zip".
+            ' Replaces the text after the last dot of the file name: "report.txt" gives "report.zip",
+            ' and "report" gives "report.zip"; a dot in a folder name is left alone.
             posPuntoEstensione = InStrRev(FileZip, ".")
-            If posPuntoEstensione > 0 Then
+            If posPuntoEstensione > InStrRev(FileZip.Replace("/", "\"), "\") Then
                 'Rimuovo estensione già presente
                 FileZip = Mid(FileZip, 1, posPuntoEstensione - 1)
             End If
@@ -134,12 +134,12 @@ Namespace BUtility
         ''' <returns>True se la creazione va a buon termine. False in caso contrario</returns>
         ''' <remarks></remarks>
         Public Function CreaAutoestraente(ByVal FileCommento As String, ByVal ExtractionPath As String) As Boolean
-            ' rar "s" turns the archive into a self-extracting one, and -z adds the comment file;
-            ' with no comment both slots are empty.
+            ' rar "s" turns the archive into a self-extracting one, and -z<file> adds the comment
+            ' file, quoted as one argument; with no comment both slots are empty.
             Const Command As String = " s ""{0}"" {1} {2}"
             Dim Cmd As String
             Dim TextMemo As String
-            Dim ProRar As Process
+            Dim ProRar As Process = Nothing
             Dim W As IO.TextWriter = Nothing
 
             Try
@@ -165,7 +165,7 @@ Namespace BUtility
 
                     End If
                     ' Without ExtractionPath, FileCommento is passed to rar as it stands.
-                    Cmd = String.Format(Command, m_file, "-z", FileCommento)
+                    Cmd = String.Format(Command, m_file, """-z" & FileCommento & """", "")
                     ProRar = Process.Start(PathRar, Cmd)
                     Do Until ProRar.HasExited
 
@@ -182,6 +182,10 @@ Namespace BUtility
                 Return True
             Catch ex As Exception
                 Throw ex
+            Finally
+                If Not ProRar Is Nothing Then
+                    ProRar.Dispose()
+                End If
             End Try
         End Function
 

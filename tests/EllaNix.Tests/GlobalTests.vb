@@ -95,7 +95,7 @@ Public Class GlobalTests
         Assert.Equal("ftp://srv/dir/a.txt", BGlobal.CreatePathFileWeb("ftp://srv/dir", "a.txt"))
         Assert.Equal("a.txt", BGlobal.CreatePathFileWeb("", "a.txt"))
         Assert.Equal("a.txt", BGlobal.GetFileName("/tmp/dati/a.txt"))
-        Assert.Equal("", BGlobal.GetFileName("a.txt"))
+        Assert.Equal("a.txt", BGlobal.GetFileName("a.txt"))
         Assert.Equal("\tmp\dati", BGlobal.GetPath("/tmp/dati/a.txt"))
         Assert.Equal(".txt", BGlobal.GetExtension("C:\dati\a.txt"))
         Assert.Equal("~/img/a.png", BGlobal.GetRelativeUrl("/img/a.png"))
@@ -148,6 +148,8 @@ Public Class GlobalTests
         Assert.Equal("Articolo", BGlobal.Singolare("Articoli"))
         Assert.Equal("Banca", BGlobal.Singolare("Banche"))
         Assert.Equal("Utente", BGlobal.Singolare("Utenti"))
+        Assert.Equal("Sport", BGlobal.Singolare("Sport"))
+        Assert.Equal("DateNascita", BGlobal.Plurale("dataNascita"))
         Assert.Equal("", BGlobal.Plurale(""))
     End Sub
 

@@ -49,7 +49,7 @@ Public Class UtilityTests
             Dim sfx As String = IO.Path.Combine(cartella, "archivio.exe")
             Assert.Contains("due.txt", Esegui("unzip", "-l " & sfx))
 
-            Dim commento As String = IO.Path.Combine(cartella, "commento.txt")
+            Dim commento As String = IO.Path.Combine(cartella, "il commento.txt")
             Assert.True(zip.CreaAutoestraente(commento, "C:\Destinazione"))
             Assert.Equal("path=C:\Destinazione", IO.File.ReadAllText(commento).Trim())
             Assert.Contains("path=C:\Destinazione", Esegui("unzip", "-z " & sfx))
@@ -91,6 +91,8 @@ Public Class UtilityTests
         Assert.Equal("char(8)", codice.GetFullType())
         Assert.Equal("VARCHAR(8)", codice.GetFullType(True))
         Assert.Equal("decimal(18,2)", importo.GetFullType())
+        Dim ora As New BSQLHelpColumn(Riga(colonne, "Ora", "time", "no", "5", "16   ", "7    ", "yes", "(n/a)", "(n/a)", DBNull.Value), Nothing)
+        Assert.Equal("time(7)", ora.GetFullType())
 
         Dim pk As New BSQLPrimaryKey(Riga({"constraint_type", "constraint_name", "delete_action", "update_action", "status_enabled", "status_for_replication", "constraint_keys"},
                                           "PRIMARY KEY (clustered)", "PK_Clienti", "(n/a)", "(n/a)", "(n/a)", "(n/a)", "ID, Codice"))
@@ -100,6 +102,7 @@ Public Class UtilityTests
         help.PrimaryKey.Add(pk)
         Assert.True(help.IsAPrimaryKey("Codice"))
         Assert.False(help.IsAPrimaryKey("Nome"))
+        Assert.False(help.IsAPrimaryKey("Cod"))
         Assert.Same(nome, help.FindBColumn("NOME"))
         Assert.Null(help.FindBColumn("Manca"))
         Assert.True(help.HasIdentity())

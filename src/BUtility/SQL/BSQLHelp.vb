@@ -148,7 +148,7 @@ Public Class BSQLHelp
                         Dim r2 As DataRow = Nothing
                         ' Only a column whose name appears in result set 2 gets an identity row.
                         ' All other columns receive Nothing.
-                        Dim newr2 As DataRow() = DS.Tables(2).Select("identity = '" & row.Item("Column_Name") & "'")
+                        Dim newr2 As DataRow() = DS.Tables(2).Select("identity = '" & CStr(row.Item("Column_Name")).Replace("'", "''") & "'")
 
                         If Not newr2 Is Nothing AndAlso newr2.Length > 0 Then
                             r2 = newr2(0)
@@ -194,8 +194,8 @@ Public Class BSQLHelp
     Public Function IsAPrimaryKey(ByVal Campo As String) As Boolean
         For Each k As BSQLPrimaryKey In PrimaryKey
 
-            ' Campo counts as a key if any primary key entry's constraint_keys contains it.
-            If k.constraint_keys.IndexOf(Campo) <> -1 Then
+            ' Campo counts as a key if it is one of the names in any primary key entry's constraint_keys.
+            If k.Keys.Any(Function(c) c.Nome = Campo) Then
                 Return True
             End If
 

@@ -107,7 +107,10 @@ Namespace BUtility.SQL
                             time = Me.Type & "(" & CStr(Me.Length / 2) & ")"
                         End If
                     End If
-                Case "VARCHAR", "CHAR", "BINARY", "VARBINARY", "TIME"
+                Case "TIME"
+                    ' sp_help's Length is the storage in bytes; the precision is in Scale.
+                    time = Me.Type & "(" & CStr(Me.Scale) & ")"
+                Case "VARCHAR", "CHAR", "BINARY", "VARBINARY"
                     If Length = -1 Then 'MAX
                         ' For parameters only CHAR becomes VARCHAR; the other types keep the name
                         ' stored in Type.
