@@ -58,7 +58,7 @@ Public Class BCodificaTracciato
         Dim objCampo As New BCodificaTracciatoCampo With {
             .NomeCampo = NomeCampo,
             .LungCampo = LungCampo,
-            .FormatoCampo = FormatoCampo
+            .FormatoCampo = [Enum].Parse(GetType(eFormatoCampoCodificaTracciato), FormatoCampo, True)
         }
         _AggiungiCampo(objCampo)
 

@@ -25,7 +25,7 @@ Namespace BData
         'Costruttore senza parametri per le connessioni nell'applicazione centrale
         Public Sub New()
             If m_Setting Is Nothing Then
-                m_Setting = New BSettingDatabase("MS ACCESS", BEnumerations.eDataProvider.OLEDB_PROVIDER, "'", "#", "%", "_", "MM/dd/yyyy", "hh:mm")
+                m_Setting = New BSettingDatabase("MS ACCESS", BEnumerations.eDataProvider.OLEDB_PROVIDER, "'", "#", "%", "_", "MM/dd/yyyy", "HH:mm")
             End If
         End Sub
         Public Sub New(ByVal NomeServer As String, ByVal NomeDB As String, ByVal Utente As String, ByVal Password As String)
@@ -59,6 +59,7 @@ Namespace BData
                         m_Param.Clear()
                         m_Param = Nothing
                     End If
+                    ChiudiDatabase()
                 End If
                 m_Setting = Nothing
             End If
@@ -199,18 +200,18 @@ Namespace BData
             Select Case m_Setting.Provider
                 Case BEnumerations.eDataProvider.ODBC_PROVIDER
                     'DSN standard ODBC 
-                    If m_CnnODBC Is Nothing Then
+                    If m_CnnODBC Is Nothing OrElse m_CnnODBC.State <> ConnectionState.Open Then
                         m_CnnODBC = New OdbcConnection(m_Setting.ConnectionString)
                         m_CnnODBC.Open()
                     End If
                 Case BEnumerations.eDataProvider.OLEDB_PROVIDER
                     'Modifica la connessione al database per i provider OLEDB
-                    If m_Cnn Is Nothing Then
+                    If m_Cnn Is Nothing OrElse m_Cnn.State <> ConnectionState.Open Then
                         m_Cnn = New OleDbConnection(m_Setting.ConnectionString)
                         m_Cnn.Open()
                     End If
                 Case BEnumerations.eDataProvider.SQL_OLEDB_PROVIDER
-                    If m_CnnSQL Is Nothing Then
+                    If m_CnnSQL Is Nothing OrElse m_CnnSQL.State <> ConnectionState.Open Then
                         m_CnnSQL = New SqlConnection(m_Setting.ConnectionString)
                         m_CnnSQL.Open()
                     End If
@@ -392,7 +393,11 @@ Namespace BData
                 'paramters, prima di eseguire lo script SQL
                 LeggiParametri(mbCmd)
 
-                Return mbCmd.ExecuteReader(TipoComando)
+                ' A connection opened here stays open for the reader, which closes it on Close.
+                If chiudi Then TipoComando = TipoComando Or CommandBehavior.CloseConnection
+                Dim Reader As BDataReader = mbCmd.ExecuteReader(TipoComando)
+                chiudi = False
+                Return Reader
 
             Catch ex As Exception
                 Throw ex

@@ -122,7 +122,7 @@ Namespace BData
         Public m_C_TrueBool As String = "True"
         Public m_C_FalseBool As String = "False"
         Private m_FormatoConfrontoData As String = "MM/dd/yyyy"
-        Private m_FormatoConfrontoOra As String = "hh:mm"
+        Private m_FormatoConfrontoOra As String = "HH:mm"
         Private m_ConnectionString As String
         Private m_Message As Boolean = False
 
@@ -150,7 +150,7 @@ Namespace BData
             Me.m_Provider = Provider
         End Sub
         ''' <summary>
-        ''' Sets a fixed SQL OLE DB profile: a quote delimits both strings and dates, and "?" is the
+        ''' Sets a fixed SQL OLE DB profile: a quote delimits both strings and dates, and "_" is the
         ''' single-character wildcard. SetConnectionString runs last, so all four connection fields
         ''' are already filled.
         ''' </summary>
@@ -159,9 +159,9 @@ Namespace BData
             Me.m_CarattereConfrontoData = "'"
             Me.m_CarattereConfrontoStringa = "'"
             Me.m_CarattereLike = "%"
-            Me.m_CarattereLikeSingolo = "?"
+            Me.m_CarattereLikeSingolo = "_"
             Me.m_FormatoConfrontoData = "MM/dd/yyyy"
-            Me.m_FormatoConfrontoOra = "hh.mm"
+            Me.m_FormatoConfrontoOra = "HH.mm"
             Me.m_NomeDatabase = NomeDB
             Me.m_NomeServer = NomeServer
             Me.m_Utente = Utente

@@ -368,8 +368,9 @@ Namespace BData
           Next
         End If
       Catch ex As Exception
-        ' After a failure the fill still runs with the parameters added so far.
+        ' Recorded and passed on: the procedure never runs with parameters missing.
         cnn.AddExeception(ex, False)
+        Throw ex
       End Try
     End Sub
 

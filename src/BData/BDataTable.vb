@@ -37,6 +37,8 @@ Public Class BDataTable
    Private Sub _New(ByVal SqlCommand As String, cnn As BConnection)
       m_Cnn = cnn
       m_SqlCommand = SqlCommand
+      ' Named before ImpostaComandi, whose identity read-back selects from TableName.
+      TableName = GetTableName(SqlCommand)
       m_Message = cnn.Setting.Message
       Select Case m_Provider
          Case eDataProvider.OLEDB_PROVIDER
@@ -120,8 +122,9 @@ Public Class BDataTable
       m_FillSchema = ExecuteFillSchema
 
       ' A stored procedure gets only a select command: no insert, update or delete commands are
-      ' built on this path and TableName is not set.
+      ' built on this path and TableName is not set, so the table is read-only.
       If TipoComando = CommandType.StoredProcedure Then
+         m_ReadOnly = True
          Dim cmd As New BCommand(m_Provider, SqlCommand, cnn.Connection)
          cmd.CommandType = CommandType.StoredProcedure
          Select Case m_Provider
@@ -241,18 +244,26 @@ Public Class BDataTable
             Return x
          End If
       Catch Odb As System.Data.Odbc.OdbcException
-         Throw New BErrorPrimaryKeyDuplicate
+         RejectChanges()
+         ' SQLSTATE 23000 is a constraint violation such as a duplicate key; other errors pass on.
+         If Odb.Errors.Count > 0 AndAlso Odb.Errors(0).SQLState = "23000" Then Throw New BErrorPrimaryKeyDuplicate
+         Throw Odb
       Catch ole As System.Data.OleDb.OleDbException
-         Throw New BErrorPrimaryKeyDuplicate
+         RejectChanges()
+         ' 23000 as above; Access reports a duplicate key as 3022.
+         If ole.Errors.Count > 0 AndAlso (ole.Errors(0).SQLState = "23000" OrElse ole.Errors(0).SQLState = "3022") Then Throw New BErrorPrimaryKeyDuplicate
+         Throw ole
       Catch sqlE As System.Data.SqlClient.SqlException
          RejectChanges()
-         ' This one ErrorCode is reported as a related-row error; every other SqlException as a
-         ' duplicate key.
-         Select Case sqlE.ErrorCode
-            Case -2146232060
+         ' SQL Server's error 547 (a reference constraint) is a related-row error, 2627 and 2601 a
+         ' duplicate key; any other SqlException passes on as it is.
+         Select Case sqlE.Number
+            Case 547
                Throw New BErrorRelationRow
-            Case Else
+            Case 2627, 2601
                Throw New BErrorPrimaryKeyDuplicate
+            Case Else
+               Throw sqlE
          End Select
       Catch dbc As System.Data.DBConcurrencyException
          RejectChanges()
@@ -435,6 +446,8 @@ Public Class BDataTable
    ''' </summary>
    Private Function CorreggiComandi(ByRef SqlInsert As String, ByRef SqlUpdate As String, ByRef SqlDelete As String) As Boolean
       Dim Campo As String
+      ' Not after a letter, digit, underscore or "[": the start of a whole name.
+      Const Intero As String = "(?<![\w\[])"
       Try
          'CorreggiComando
          Dim Start As Integer = SqlInsert.IndexOf("(") + 1
@@ -445,13 +458,14 @@ Public Class BDataTable
             ' The last name is followed by a parenthesis, not a comma, so it is matched by its
             ' leading space instead.
             If i = Campi.Length - 1 Then
-               SqlInsert = SqlInsert.Replace(" " & Campo, " [" & Campo & "]")
+               SqlInsert = Regex.Replace(SqlInsert, " " & Regex.Escape(Campo) & "(?![\w\]])", " [" & Campo & "]")
             Else
-               SqlInsert = SqlInsert.Replace(Campo & ",", "[" & Campo & "],")
+               SqlInsert = Regex.Replace(SqlInsert, Intero & Regex.Escape(Campo) & ",", "[" & Campo & "],")
             End If
-            ' In UPDATE and DELETE only occurrences followed by a space are bracketed.
-            SqlUpdate = SqlUpdate.Replace(Campo & " ", "[" & Campo & "] ")
-            SqlDelete = SqlDelete.Replace(Campo & " ", "[" & Campo & "] ")
+            ' In UPDATE and DELETE only occurrences followed by a space are bracketed. A name is
+            ' matched whole, never as the end of a longer one.
+            SqlUpdate = Regex.Replace(SqlUpdate, Intero & Regex.Escape(Campo) & " ", "[" & Campo & "] ")
+            SqlDelete = Regex.Replace(SqlDelete, Intero & Regex.Escape(Campo) & " ", "[" & Campo & "] ")
          Next
 
          SqlInsert = UpgradeInsertCommand(SqlInsert)
@@ -555,7 +569,9 @@ Public Class BDataTable
             Next
          End If
       Catch ex As Exception
-         m_Cnn.AddExeception(ex, False)
+         ' Recorded and passed on: the procedure never runs with parameters missing.
+         cnn.AddExeception(ex, False)
+         Throw ex
       End Try
    End Sub
 

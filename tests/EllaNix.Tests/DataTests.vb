@@ -31,8 +31,20 @@ Public Class DataTests
         Assert.Equal(ConnectionState.Closed, cnn.Stato)
         Using clone As BConnection = cnn.Clone()
             Assert.Equal(1, CInt(clone.ExecuteScalar("SELECT 1")))
+            ' A caller writes the SQL Server profile's one-character wildcard and a time in F_Ora into SQL.
+            Dim profilo As New BSettingDatabase("srv", "db", "u", "p")
+            Assert.Equal(1, CInt(clone.ExecuteScalar("SELECT COUNT(*) FROM (SELECT 'Rossi' AS N, CAST('14:30' AS TIME) AS T) x WHERE N LIKE 'R" &
+                                                     profilo.C_LikeSing & "ssi' AND T = '" & #2:30:00 PM#.ToString(copia.F_Ora) & "'")))
+            ' A connection closed under the object is opened again.
+            clone.ApriDatabase()
+            clone.Connection.Close()
+            clone.ApriDatabase()
+            Assert.Equal(ConnectionState.Open, clone.Stato)
         End Using
+        cnn.ApriDatabase()
+        Dim aperta As IDbConnection = cnn.Connection
         cnn.Dispose()
+        Assert.Equal(ConnectionState.Closed, aperta.State)
         Assert.Null(cnn.Setting)
     End Sub
 
@@ -57,6 +69,12 @@ Public Class DataTests
         cnn.AddParameter("x", 1)
         cnn.ClearParameter()
         Assert.Equal(0, cnn.Parameters.Count)
+
+        ' Opened by Execute itself: the reader stays readable.
+        Dim conta As BDataReader = cnn.Execute("SELECT COUNT(*) FROM " & t)
+        Assert.True(conta.Read())
+        Assert.Equal(4L, CLng(conta(0)))
+        conta.Close()
 
         cnn.ApriDatabase()
         cnn.AddParameter("min", 20)
@@ -107,6 +125,7 @@ Public Class DataTests
         Assert.Equal(2, dt.Update())
         dt.Rows(2).Delete()
         dt.Update()
+        Assert.Equal(7, New BDataTable("SELECT * FROM " & t, cnn, CommandType.Text, 7).DataAdapter.SelectCommand.CommandTimeout)
         cnn.ChiudiDatabase()
 
         Assert.Equal(11, cnn.DammiCampoTbl("Importo", t, "ID = 1", NothingValue:=0))
@@ -120,6 +139,23 @@ Public Class DataTests
         Dim dv As DataView = cnn.ApriDV("SELECT * FROM " & t & " ORDER BY ID")
         Assert.Equal(6, dv.Count)
         Assert.False(dv.AllowEdit)
+
+        ' A column name that ends with another's; the server's own errors during Update.
+        Sql("DROP TABLE IF EXISTS J3Codici; CREATE TABLE J3Codici (ID INT AUTO_INCREMENT PRIMARY KEY, Codice VARCHAR(10) UNIQUE, SottoCodice VARCHAR(10), Note VARCHAR(10))")
+        Dim codici As BDataTable = cnn.ApriDT("SELECT * FROM J3Codici", False)
+        codici.Rows.Add(Nothing, "A", "A1", "n")
+        Assert.Equal(1, codici.Update())
+        codici.Rows(0)("SottoCodice") = "A2"
+        Assert.Equal(1, codici.Update())
+        Assert.Equal("A2", cnn.DammiCampoTbl("SottoCodice", "J3Codici", "Codice = 'A'", NothingValue:=""))
+        Sql("INSERT INTO J3Codici (Codice) VALUES ('B')")
+        codici.Rows.Add(Nothing, "B", "B1", "n")
+        Assert.Throws(Of BErrorPrimaryKeyDuplicate)(Function() codici.Update())
+        Assert.Equal(1, codici.Rows.Count)
+        codici.Rows(0)("Note") = "x"
+        Sql("DROP TABLE J3Codici")
+        Assert.IsType(Of Odbc.OdbcException)(Record.Exception(Function() codici.Update()))
+        Assert.Equal("n", codici.Rows(0)("Note"))
     End Sub
 
     <Fact>
@@ -179,6 +215,8 @@ Public Class DataTests
         Assert.Equal(1L, BGlobal.GeneraCodice(t, "ID", cnn, "ID > 10"))
         Assert.True(BGlobal.EsistonoRecord(t, cnn, "Importo > 20"))
         Assert.False(BGlobal.EsistonoRecord(t, cnn, "Importo > 100"))
+        Assert.ThrowsAny(Of Exception)(Function() BGlobal.GeneraCodice("J6Manca", "ID", cnn))
+        Assert.ThrowsAny(Of Exception)(Function() BGlobal.EsistonoRecord("J6Manca", cnn))
     End Sub
 
     <Fact>

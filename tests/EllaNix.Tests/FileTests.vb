@@ -39,6 +39,8 @@ Public Class FileTests
         cod.AggiungiCampo("Provvisorio", 3)
         cod.AggiungiCampo("Altro", 3, "2")
         Assert.Equal(eFormatoCampoCodificaTracciato.ZERI_INIZIALI, cod("Altro").FormatoCampo)
+        cod.AggiungiCampo("Testuale", 3, "SPAZI_INIZIALI")
+        Assert.Equal(eFormatoCampoCodificaTracciato.SPAZI_INIZIALI, cod("Testuale").FormatoCampo)
         cod.EliminaCampo("Altro")
         cod.SvuotaCampo()
         Assert.Equal(0, cod.Count)
