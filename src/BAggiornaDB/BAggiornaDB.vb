@@ -72,8 +72,8 @@ Namespace BAggiornaDB
 
 				Return ALdb
 			Catch ex As Exception
-				' On error the result is Nothing, and the caller then runs nothing for this table.
-				Return Nothing
+				' The error goes to DropAllIndex, which reports it instead of skipping this table.
+				Throw ex
 			Finally
 				If DT_Tbls IsNot Nothing Then
 					DT_Tbls.Dispose()
