@@ -686,9 +686,10 @@ Namespace BBaseClass
                         ' comes one interval after start.
                         Me.Tmr = New Threading.Timer(Me.OnTime, Nothing, Me.GetTimer(), Me.GetTimer())
                     Else
-                        ' In Debug a Timers.Timer is used instead. Its handler stops it for the
-                        ' length of each elaboration, so runs never overlap.
-                        Me.TmrDebug = New Timers.Timer()
+                        ' In Debug a Timers.Timer is used instead. It fires once for each Start,
+                        ' and its handler starts it again after each elaboration, so a tick queued
+                        ' while one runs cannot start another and runs never overlap.
+                        Me.TmrDebug = New Timers.Timer() With {.AutoReset = False}
                         ' Interval must be greater than zero, or the assignment throws and
                         ' StartService returns False.
                         Me.TmrDebug.Interval = Me.GetTimer()
@@ -771,13 +772,16 @@ Namespace BBaseClass
             ' The timer is disposed before Elaboration and rebuilt afterwards. The next run is
             ' therefore measured from the end of this one. For example, with 60000 ms and a 10 s
             ' run, starts fall 70 s apart.
+            ' Only the callback that takes the timer goes on. A tick queued before the timer was
+            ' disposed finds Tmr Nothing and leaves at once: it starts no elaboration, raises no
+            ' ElaborationFinished and builds no second timer.
+            Dim Corrente As Threading.Timer = Threading.Interlocked.Exchange(Me.Tmr, Nothing)
+            If Corrente Is Nothing Then Return
             Try
-                If (Not Me.Tmr Is Nothing) Then
+                If (Not Corrente Is Nothing) Then
                     ' Disposing first stops periodic ticks from starting a second elaboration
-                    ' while this one runs. A callback arriving after disposal finds Tmr Nothing
-                    ' and skips the work.
-                    Me.Tmr.Dispose()
-                    Me.Tmr = Nothing
+                    ' while this one runs.
+                    Corrente.Dispose()
                     ' The TimeSpan passed is the time of day, not an elapsed duration.
                     RaiseEvent ElaborationStarted(Me, Now.TimeOfDay)
                     Me.m_IsExecuting = True

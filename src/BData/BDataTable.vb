@@ -245,13 +245,25 @@ Public Class BDataTable
          End If
       Catch Odb As System.Data.Odbc.OdbcException
          RejectChanges()
-         ' SQLSTATE 23000 is a constraint violation such as a duplicate key; other errors pass on.
-         If Odb.Errors.Count > 0 AndAlso Odb.Errors(0).SQLState = "23000" Then Throw New BErrorPrimaryKeyDuplicate
+         ' Classified by the server's own error number: SQL Server's 547 and MariaDB's 1451 and 1452
+         ' are a related-row error, 2627, 2601 and 1062 a duplicate key; other errors pass on.
+         If Odb.Errors.Count > 0 Then
+            Select Case Odb.Errors(0).NativeError
+               Case 547, 1451, 1452
+                  Throw New BErrorRelationRow
+               Case 2627, 2601, 1062
+                  Throw New BErrorPrimaryKeyDuplicate
+            End Select
+         End If
          Throw Odb
       Catch ole As System.Data.OleDb.OleDbException
          RejectChanges()
-         ' 23000 as above; Access reports a duplicate key as 3022.
-         If ole.Errors.Count > 0 AndAlso (ole.Errors(0).SQLState = "23000" OrElse ole.Errors(0).SQLState = "3022") Then Throw New BErrorPrimaryKeyDuplicate
+         ' SQL Server's numbers as above; Access gives its own in SQLState: 3200 and 3201 for a
+         ' related row, 3022 for a duplicate key.
+         If ole.Errors.Count > 0 Then
+            If ole.Errors(0).NativeError = 547 OrElse ole.Errors(0).SQLState = "3200" OrElse ole.Errors(0).SQLState = "3201" Then Throw New BErrorRelationRow
+            If ole.Errors(0).NativeError = 2627 OrElse ole.Errors(0).NativeError = 2601 OrElse ole.Errors(0).SQLState = "3022" Then Throw New BErrorPrimaryKeyDuplicate
+         End If
          Throw ole
       Catch sqlE As System.Data.SqlClient.SqlException
          RejectChanges()

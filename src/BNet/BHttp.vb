@@ -78,9 +78,9 @@ Public Class BHttp
     ''' <remarks></remarks>
     Public Shared Async Function BDelete(ByVal url As String) As Threading.Tasks.Task(Of String)
         Try
-            ' Result blocks until the DELETE response arrives. An error status does not throw, so
-            ' its body text is returned. Only exceptions give Nothing.
-            Return Await BHttp.Client.DeleteAsync(url).Result.Content.ReadAsStringAsync
+            ' Result blocks until the DELETE response arrives. An error status throws, as in
+            ' Request, so it gives Nothing like any other exception.
+            Return Await BHttp.Client.DeleteAsync(url).Result.EnsureSuccessStatusCode().Content.ReadAsStringAsync
         Catch ex As Exception
             Return Nothing
         End Try

@@ -141,7 +141,7 @@ Public Class DataTests
         Assert.False(dv.AllowEdit)
 
         ' A column name that ends with another's; the server's own errors during Update.
-        Sql("DROP TABLE IF EXISTS J3Codici; CREATE TABLE J3Codici (ID INT AUTO_INCREMENT PRIMARY KEY, Codice VARCHAR(10) UNIQUE, SottoCodice VARCHAR(10), Note VARCHAR(10))")
+        Sql("DROP TABLE IF EXISTS J3Righe; DROP TABLE IF EXISTS J3Codici; CREATE TABLE J3Codici (ID INT AUTO_INCREMENT PRIMARY KEY, Codice VARCHAR(10) UNIQUE, SottoCodice VARCHAR(10), Note VARCHAR(10))")
         Dim codici As BDataTable = cnn.ApriDT("SELECT * FROM J3Codici", False)
         codici.Rows.Add(Nothing, "A", "A1", "n")
         Assert.Equal(1, codici.Update())
@@ -152,6 +152,11 @@ Public Class DataTests
         codici.Rows.Add(Nothing, "B", "B1", "n")
         Assert.Throws(Of BErrorPrimaryKeyDuplicate)(Function() codici.Update())
         Assert.Equal(1, codici.Rows.Count)
+        Sql("CREATE TABLE J3Righe (ID INT AUTO_INCREMENT PRIMARY KEY, CodiceID INT, FOREIGN KEY (CodiceID) REFERENCES J3Codici (ID))")
+        Dim righe As BDataTable = cnn.ApriDT("SELECT * FROM J3Righe", False)
+        righe.Rows.Add(Nothing, 999)
+        Assert.Throws(Of BErrorRelationRow)(Function() righe.Update())
+        Sql("DROP TABLE J3Righe")
         codici.Rows(0)("Note") = "x"
         Sql("DROP TABLE J3Codici")
         Assert.IsType(Of Odbc.OdbcException)(Record.Exception(Function() codici.Update()))

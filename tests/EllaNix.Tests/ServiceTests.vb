@@ -18,8 +18,9 @@ Public Class ServiceTests
         Public Sub New(s As BSettingDatabase, log As BLogTracerConfig)
             MyBase.New("Prova", "1.0", s, log)
         End Sub
+        Public Intervallo As Integer = 40
         Public Overrides Function GetTimer() As Integer
-            Return 40
+            Return Intervallo
         End Function
         Public Overrides Function Elaboration() As Boolean
             EraInEsecuzione = IsExecuting
@@ -66,6 +67,26 @@ Public Class ServiceTests
         Dim eseguite As Integer = srv.Runs
         Thread.Sleep(300)
         Assert.Equal(eseguite, srv.Runs)
+        Assert.Equal(iniziate, finite)
+
+        ' Started again while the thread pool is busy, so ticks queue up: one elaboration runs, and
+        ' the ticks that find it running leave without starting another or a second timer.
+        srv.Intervallo = 1
+        srv.Prosegui.Reset()
+        Dim occupato As New ManualResetEventSlim(False)
+        For i As Integer = 1 To 50
+            ThreadPool.QueueUserWorkItem(Sub(x) occupato.Wait(5000))
+        Next
+        Assert.True(srv.StartService())
+        Thread.Sleep(100)
+        occupato.Set()
+        Assert.True(Attendi(Function() srv.Runs > eseguite))
+        Thread.Sleep(300)
+        Assert.Equal(eseguite + 1, srv.Runs)
+        srv.StopService()
+        srv.Prosegui.Set()
+        Assert.True(Attendi(Function() Not srv.IsExecuting))
+        Thread.Sleep(300)
         Assert.Equal(iniziate, finite)
 
         Dim log As String = IO.File.ReadAllText(IO.Path.Combine(cartella, "EllaNixFramework_Events.log"))
