@@ -30,7 +30,7 @@ Public Class BCodificaTracciatoCampo
     ''' </summary>
     Public Function CodificaData(Data As String) As Date
         Dim StrParte As String
-        Dim Val As Char
+        Dim CarFormato As Char
 
         Dim aD = ""
         Dim aM = ""
@@ -43,11 +43,11 @@ Public Class BCodificaTracciatoCampo
 
         Dim i As Integer
         For i = 0 To FormatoDataOra.Length - 1
-            Val = FormatoDataOra.Substring(i, 1)
+            CarFormato = FormatoDataOra.Substring(i, 1)
             ' Example: format "yyyyMMdd" takes characters 0-3 as the year, 4-5 as the month and
             ' 6-7 as the day, and rebuilds them as "dd/MM/yyyy".
             Parte = StrParte.Substring(i, 1)
-            Select Case Val
+            Select Case CarFormato
                 Case ":"
                     Continue For
                 Case "/"

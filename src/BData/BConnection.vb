@@ -1261,7 +1261,7 @@ Namespace BData
                 Return Nothing
 
             Catch ex As Exception
-                Call AddExeception(ex, False)
+                Call AddException(ex, False)
                 Return ex
             Finally
                 If Not vFile Is Nothing Then
@@ -1372,7 +1372,7 @@ Namespace BData
                 End If
                 Return Nothing
             Catch ex As Exception
-                Call AddExeception(ex, False)
+                Call AddException(ex, False)
                 Return ex
             Finally
                 If Not vFile Is Nothing Then
@@ -1405,7 +1405,7 @@ Namespace BData
 
             Catch ex As Exception
                 'Errore
-                AddExeception(ex, False)
+                AddException(ex, False)
                 Return Nothing
             End Try
 
@@ -1560,7 +1560,7 @@ Namespace BData
 
                 Return True
             Catch ex As Exception
-                AddExeception(ex, False)
+                AddException(ex, False)
                 Return False
             End Try
         End Function
@@ -1584,7 +1584,7 @@ Namespace BData
                 End If
                 Return True
             Catch ex As Exception
-                AddExeception(ex, False)
+                AddException(ex, False)
                 Return False
             End Try
         End Function
@@ -1607,7 +1607,7 @@ Namespace BData
                 End If
 
             Catch ex As Exception
-                AddExeception(ex, False)
+                AddException(ex, False)
                 Throw ex
             End Try
         End Sub
@@ -1641,7 +1641,7 @@ Namespace BData
 
         'FUNZIONE PER LA GESTIONE EX LISTEND DELLE
         'EXCEPTION
-        Friend Function AddExeception(ByVal exIntercept As Exception, Optional ByVal ClearList As Boolean = False) As Boolean
+        Friend Function AddException(ByVal exIntercept As Exception, Optional ByVal ClearList As Boolean = False) As Boolean
             Try
                 If m_Ex Is Nothing Then
                     m_Ex = New List(Of Exception)

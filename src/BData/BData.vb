@@ -323,7 +323,7 @@ Namespace BData
       Catch ex As Exception
         ' An adapter that was never built fails here with NullReferenceException and is reported
         ' the same way.
-        Cnn.AddExeception(ex, False)
+        Cnn.AddException(ex, False)
       End Try
     End Sub
     Private Sub ImpostaTimeout()
@@ -369,7 +369,7 @@ Namespace BData
         End If
       Catch ex As Exception
         ' Recorded and passed on: the procedure never runs with parameters missing.
-        cnn.AddExeception(ex, False)
+        cnn.AddException(ex, False)
         Throw ex
       End Try
     End Sub

@@ -307,7 +307,7 @@ Public Class BDataTable
          TableName = GetTableName(m_SqlCommand)
          m_Message = Cnn.Setting.Message
       Catch ex As Exception
-         Cnn.AddExeception(ex, False)
+         Cnn.AddException(ex, False)
       End Try
    End Sub
 
@@ -438,7 +438,7 @@ Public Class BDataTable
          Next
          Return True
       Catch ex As Exception
-         m_Cnn.AddExeception(ex, False)
+         m_Cnn.AddException(ex, False)
          Return False
       End Try
    End Function
@@ -483,7 +483,7 @@ Public Class BDataTable
          SqlInsert = UpgradeInsertCommand(SqlInsert)
          Return True
       Catch ex As Exception
-         m_Cnn.AddExeception(ex, False)
+         m_Cnn.AddException(ex, False)
          Return False
       End Try
    End Function
@@ -499,7 +499,7 @@ Public Class BDataTable
             Return Command
          End If
       Catch ex As Exception
-         m_Cnn.AddExeception(ex, False)
+         m_Cnn.AddException(ex, False)
          Return Command
       End Try
    End Function
@@ -565,7 +565,7 @@ Public Class BDataTable
 
          Return Comando
       Catch ex As Exception
-         m_Cnn.AddExeception(ex, False)
+         m_Cnn.AddException(ex, False)
          Return Command
       End Try
    End Function
@@ -582,7 +582,7 @@ Public Class BDataTable
          End If
       Catch ex As Exception
          ' Recorded and passed on: the procedure never runs with parameters missing.
-         cnn.AddExeception(ex, False)
+         cnn.AddException(ex, False)
          Throw ex
       End Try
    End Sub

@@ -159,11 +159,11 @@ Namespace BFormule
 
         Public Sub New(ByVal Exp As String)
             ' Expression keeps the form with a space between AND/OR and a parenthesis, which is
-            ' the form Decompini splits and GetCongunzione searches.
+            ' the form Decomponi splits and GetCongiunzione searches.
             Expression = CorreggiExpression(Exp)
             IsWrongExpression = False
             Congunzione = BCondition.eCongiunzione.NESSUNA
-            Decompini(Expression)
+            Decomponi(Expression)
         End Sub
         Public Property Expression As String
         Public Property IsWrongExpression As Boolean
@@ -174,7 +174,7 @@ Namespace BFormule
         Private Function CorreggiExpression(ByVal Exp As String) As String
             Return Exp.ToUpper.Replace("AND(", "AND (").Replace(")AND", ") AND").Replace("OR(", "OR (").Replace(")OR", ") OR")
         End Function
-        Private Sub Decompini(ByVal Exp As String)
+        Private Sub Decomponi(ByVal Exp As String)
             Dim Subexp As String = ""
             Dim IndPC As Integer = -1
             Dim [Rem] As String = ""
@@ -198,7 +198,7 @@ Namespace BFormule
                     End If
                     Subexp = Exp.Substring(0, IndPC)
                     sb = New BExpressions(Subexp)
-                    sb.Congunzione = GetCongunzione(Subexp)
+                    sb.Congunzione = GetCongiunzione(Subexp)
                     If SubExpressions Is Nothing Then SubExpressions = New List(Of BExpressions)
                     SubExpressions.Add(sb)
                     Exp = Exp.Substring(IndPC + 1)
@@ -297,7 +297,7 @@ Namespace BFormule
         ''' A group takes the first AND/OR after it in the parent text, or failing that the nearest
         ''' one before it. A group not found in Expression gets NESSUNA.
         ''' </summary>
-        Private Function GetCongunzione(ByVal Exp As String) As BCondition.eCongiunzione
+        Private Function GetCongiunzione(ByVal Exp As String) As BCondition.eCongiunzione
             Dim Ind As Integer = Me.Expression.ToUpper.IndexOf(Exp)
             Dim Rem1 As String = ""
             Dim Rem2 As String = ""

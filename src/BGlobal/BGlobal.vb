@@ -5,7 +5,6 @@ Imports System.Text
 Imports System.Text.RegularExpressions
 Imports EllaNix.BData
 Imports EllaNix.BLog
-Imports Console = EllaNix.BLog.BLogTracer
 
 Namespace BGlobal
     Public Module BGlobal
@@ -854,7 +853,7 @@ Namespace BGlobal
                 fileWriter.WriteLine(Riga)
                 Return True
             Catch ex As Exception
-                Console.WriteOnEventLog(BEnumerations.eSeverity.WARNING, "BLogTracer.ScriviFile()", ex.Source & " - " & ex.Message)
+                BLogTracer.WriteOnEventLog(BEnumerations.eSeverity.WARNING, "BLogTracer.ScriviFile()", ex.Source & " - " & ex.Message)
                 Return False
             Finally
                 If Not fileWriter Is Nothing Then

@@ -44,7 +44,7 @@ Namespace BSecurity
 
         End Function
         Public Function ReadFile() As Boolean
-            Dim CmsSigneData As SignedCms = Nothing
+            Dim CmsSignedData As SignedCms = Nothing
             Dim subString As String = ""
             Dim ind As Integer = -1
             Try
@@ -91,8 +91,8 @@ Namespace BSecurity
                         SignedContent = GetSigned(subString, True)
                         FileContent = subString
                     Case eReadMode.SIGNED
-                        CmsSigneData = GetCmsSignedData(False)
-                        If CmsSigneData Is Nothing Then
+                        CmsSignedData = GetCmsSignedData(False)
+                        If CmsSignedData Is Nothing Then
                             ExceptionList.Add(New Exception("Formato file p7m non valido."))
                             If IsBase64 = True Then
                                 StreamContent = New MemoryStream(Data64)
@@ -104,7 +104,7 @@ Namespace BSecurity
                             FileContent = subString
                             Return False
                         Else
-                            StreamContent = New MemoryStream(CmsSigneData.ContentInfo.Content)
+                            StreamContent = New MemoryStream(CmsSignedData.ContentInfo.Content)
                             FileContent = ReadFileStream()
                         End If
 
@@ -216,24 +216,24 @@ Namespace BSecurity
                 If s = "" Then Return ""
                 FR = ""
                 Dim W As String = s & vbCrLf
-                Dim Commento1 As Integer
-                Dim Commento2 As Integer
+                Dim FirstIndexToClean As Integer
+                Dim CharCode As Integer
                 Dim Start As DateTime = Now
                 Dim EndTime As DateTime
-                Commento1 = Len(W)
-                While Commento1 > 0
-                    Commento1 = Len(W)
-                    For Commento2 = 0 To 8
-                        Dim IndexOfToClean As Integer = InStr(W, Chr(Commento2))
-                        If IndexOfToClean <> 0 And IndexOfToClean < Commento1 Then
-                            Commento1 = IndexOfToClean
+                FirstIndexToClean = Len(W)
+                While FirstIndexToClean > 0
+                    FirstIndexToClean = Len(W)
+                    For CharCode = 0 To 8
+                        Dim IndexOfToClean As Integer = InStr(W, Chr(CharCode))
+                        If IndexOfToClean <> 0 And IndexOfToClean < FirstIndexToClean Then
+                            FirstIndexToClean = IndexOfToClean
                         End If
                     Next
-                    If Commento1 < Len(W) - 1 Then
-                        FR = FR & Mid(W, 1, Commento1 - 1)
-                        W = Mid(W, Commento1 + 2)
+                    If FirstIndexToClean < Len(W) - 1 Then
+                        FR = FR & Mid(W, 1, FirstIndexToClean - 1)
+                        W = Mid(W, FirstIndexToClean + 2)
                     Else
-                        Commento1 = 0
+                        FirstIndexToClean = 0
                     End If
                     EndTime = Now
                     If DateDiff(DateInterval.Second, Start, EndTime) > 30 Then

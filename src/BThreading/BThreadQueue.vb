@@ -107,7 +107,7 @@ Public Class BThreadQueue
     ''' leaves the queue and the running count both at zero.
     ''' </summary>
     Private Sub Finish(ds As Date, df As Date, MBThread As BThreadWrapperBase)
-        Dim tmp As Boolean
+        Dim AllCompleted As Boolean
         Try
 
             Console.WriteLine(String.Format("Fine thread {0} in ", MBThread.Nome) & DateDiff(DateInterval.Second, ds, df))
@@ -115,10 +115,10 @@ Public Class BThreadQueue
             ' sees both at zero.
             SyncLock m_Tasks
                 NumTaskInExec -= 1
-                tmp = m_Tasks.Count = 0 And NumTaskInExec = 0
+                AllCompleted = m_Tasks.Count = 0 And NumTaskInExec = 0
             End SyncLock
 
-            If tmp Then RaiseEvent AllTaskCompleted(m_StartTime, Now)
+            If AllCompleted Then RaiseEvent AllTaskCompleted(m_StartTime, Now)
         Catch ex As Exception
             ' The task is already counted down; only the error is reported.
             Console.WriteLine("Si è verificato il seguente errore: " & ex.Message)
@@ -134,20 +134,20 @@ Public Class BThreadQueue
     ''' A failed task counts as finished, so one failure does not stop the rest, and
     ''' AllTaskCompleted still fires.
     ''' </summary>
-    Private Sub Failed(exThrowen As System.Exception, MBThread As BThreadWrapperBase)
-        Dim tmp As Boolean
+    Private Sub Failed(exThrown As System.Exception, MBThread As BThreadWrapperBase)
+        Dim AllCompleted As Boolean
 
         Try
             'I check to see if the Queue is empty not considering the last terminated thread 
             SyncLock m_Tasks
                 NumTaskInExec -= 1
-                tmp = m_Tasks.Count = 0 And NumTaskInExec = 0
+                AllCompleted = m_Tasks.Count = 0 And NumTaskInExec = 0
             End SyncLock
 
-            If tmp Then RaiseEvent AllTaskCompleted(m_StartTime, Now)
+            If AllCompleted Then RaiseEvent AllTaskCompleted(m_StartTime, Now)
 
             ' The error is only written to the console. Nothing reaches the caller of Execute.
-            Console.WriteLine("Si è verificato il seguente errore: " & exThrowen.Message)
+            Console.WriteLine("Si è verificato il seguente errore: " & exThrown.Message)
         Catch ex As Exception
 
         Finally

@@ -11,10 +11,10 @@ Namespace BNet.BSocial
         End Sub
 
         Public Overrides Function GetUrlAuthentication(Optional ByVal scope As String = "") As String
-            Dim url_google As String = "https://www.facebook.com/v5.0/dialog/oauth"
+            Dim url_facebook As String = "https://www.facebook.com/v5.0/dialog/oauth"
             Dim state As String = Me.NuovoState()
 
-            Return String.Format("{0}?client_id={1}&state={2}&redirect_uri={3}&scope={4}", url_google, Me.IDClient, state, HttpUtility.UrlEncode(Me.CallbackUrl), scope)
+            Return String.Format("{0}?client_id={1}&state={2}&redirect_uri={3}&scope={4}", url_facebook, Me.IDClient, state, HttpUtility.UrlEncode(Me.CallbackUrl), scope)
         End Function
 
         Public Overrides Function GetToken(ByVal code As String) As BSocialToken

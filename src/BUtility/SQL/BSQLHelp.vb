@@ -145,16 +145,16 @@ Public Class BSQLHelp
                 If DS.Tables(1).Rows.Count > 0 Then
 
                     For Each row As DataRow In DS.Tables(1).Rows
-                        Dim r2 As DataRow = Nothing
+                        Dim drIdentity As DataRow = Nothing
                         ' Only a column whose name appears in result set 2 gets an identity row.
                         ' All other columns receive Nothing.
-                        Dim newr2 As DataRow() = DS.Tables(2).Select("identity = '" & CStr(row.Item("Column_Name")).Replace("'", "''") & "'")
+                        Dim IdentityRows As DataRow() = DS.Tables(2).Select("identity = '" & CStr(row.Item("Column_Name")).Replace("'", "''") & "'")
 
-                        If Not newr2 Is Nothing AndAlso newr2.Length > 0 Then
-                            r2 = newr2(0)
+                        If Not IdentityRows Is Nothing AndAlso IdentityRows.Length > 0 Then
+                            drIdentity = IdentityRows(0)
                         End If
 
-                        Columns.Add(New BSQLHelpColumn(row, r2))
+                        Columns.Add(New BSQLHelpColumn(row, drIdentity))
                     Next
 
                 End If

@@ -87,7 +87,7 @@ Namespace BUtility.SQL
         ''' decimal with Prec 18 and Scale 2 gives "decimal(18,2)", int gives "int".
         ''' </summary>
         Public Function GetFullType(Optional ForSqlParameter As Boolean = False) As String
-            Dim time As String
+            Dim FullType As String
 
             Select Case Me.Type.ToUpper
                 Case "NVARCHAR", "NCHAR"
@@ -95,44 +95,44 @@ Namespace BUtility.SQL
                     If Length = -1 Then 'MAX
                         ' For parameters, NCHAR is declared as NVARCHAR as well.
                         If ForSqlParameter Then
-                            time = "NVARCHAR(MAX)"
+                            FullType = "NVARCHAR(MAX)"
                         Else
-                            time = Me.Type & "(" & "MAX" & ")"
+                            FullType = Me.Type & "(" & "MAX" & ")"
                         End If
                     Else
                         If ForSqlParameter Then
                             ' Unicode uses two bytes per character, so Length 100 becomes 50.
-                            time = "NVARCHAR" & "(" & CStr(Me.Length / 2) & ")"
+                            FullType = "NVARCHAR" & "(" & CStr(Me.Length / 2) & ")"
                         Else
-                            time = Me.Type & "(" & CStr(Me.Length / 2) & ")"
+                            FullType = Me.Type & "(" & CStr(Me.Length / 2) & ")"
                         End If
                     End If
                 Case "TIME"
                     ' sp_help's Length is the storage in bytes; the precision is in Scale.
-                    time = Me.Type & "(" & CStr(Me.Scale) & ")"
+                    FullType = Me.Type & "(" & CStr(Me.Scale) & ")"
                 Case "VARCHAR", "CHAR", "BINARY", "VARBINARY"
                     If Length = -1 Then 'MAX
                         ' For parameters only CHAR becomes VARCHAR; the other types keep the name
                         ' stored in Type.
                         If ForSqlParameter And Me.Type.ToUpper = "CHAR" Then
-                            time = "VARCHAR" & "(" & "MAX" & ")"
+                            FullType = "VARCHAR" & "(" & "MAX" & ")"
                         Else
-                            time = Me.Type & "(" & "MAX" & ")"
+                            FullType = Me.Type & "(" & "MAX" & ")"
                         End If
                     Else
                         If ForSqlParameter And Me.Type.ToUpper = "CHAR" Then
-                            time = "VARCHAR" & "(" & CStr(Me.Length) & ")"
+                            FullType = "VARCHAR" & "(" & CStr(Me.Length) & ")"
                         Else
-                            time = Me.Type & "(" & CStr(Me.Length) & ")"
+                            FullType = Me.Type & "(" & CStr(Me.Length) & ")"
                         End If
                     End If
                 Case "DECIMAL", "NUMERIC"
                     ' The type name keeps the case it was read with, for example "numeric(10,3)".
-                    time = Me.Type & "(" & CStr(Me.Prec) & "," & CStr(Me.Scale) & ")"
+                    FullType = Me.Type & "(" & CStr(Me.Prec) & "," & CStr(Me.Scale) & ")"
                 Case Else
-                    time = Me.Type
+                    FullType = Me.Type
             End Select
-            Return time
+            Return FullType
         End Function
         Private Function GetBool(ByVal b As String) As Boolean
             Dim esito As Boolean

@@ -60,9 +60,9 @@ Namespace BUtility.SQL
                 ' Clearing first makes a reload replace the keys.
                 Me.Keys.Clear()
                 For i = 0 To chiavi.Length - 1
-                    Dim tmp As New tCampiChiave
-                    tmp.Nome = chiavi(i).ToString.Trim()
-                    Me.Keys.Add(tmp)
+                    Dim Chiave As New tCampiChiave
+                    Chiave.Nome = chiavi(i).ToString.Trim()
+                    Me.Keys.Add(Chiave)
                 Next
 
                 esito = True
