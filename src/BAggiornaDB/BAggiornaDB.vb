@@ -12,7 +12,6 @@ Namespace BAggiornaDB
 		''' "[source]:message" on the first error. Statements already run stay in effect.
 		''' </summary>
 		Public Function DropAllIndex(Optional cnn As EllaNix.BData.BConnection = Nothing) As String
-			Dim ErrorMessagge As String
 			' xtype 'U' selects user tables only.
 			Dim CommandSQL As String = "SELECT Name FROM sysobjects WHERE xtype='U' ORDER BY Name"
 			Dim DT_Tbls As EllaNix.BData.BDataTable = Nothing
@@ -37,8 +36,7 @@ Namespace BAggiornaDB
 
 				Return ""
 			Catch ex As Exception
-				ErrorMessagge = "[" + ex.Source + "]:" + ex.Message
-				Return ErrorMessagge
+				Return "[" + ex.Source + "]:" + ex.Message
 			Finally
 				If DT_Tbls IsNot Nothing Then
 					DT_Tbls.Dispose()
@@ -64,7 +62,7 @@ Namespace BAggiornaDB
 						If R("IXName") & "" <> "" Then
 							' Closing brackets are doubled inside the bracketed names, so a]b
 							' becomes [a]]b].
-							ComandoDrop = String.Format(DropComando, (TblName & "").Replace("]", "]]"), CStr(R("IXName") & "").Replace("]", "]]"))
+							ComandoDrop = String.Format(DropComando, (TblName & "").Replace("]", "]]"), (R("IXName") & "").Replace("]", "]]"))
 							ALdb.Add(ComandoDrop)
 						End If
 					Next
@@ -96,7 +94,7 @@ Namespace BAggiornaDB
 					ALdb = New ArrayList
 					For Each R As DataRow In DT_Tbls.Rows
 
-						ComandoDrop = String.Format(DropComando, (TblName & "").Replace("]", "]]"), CStr(R("IXName") & "").Replace("]", "]]"))
+						ComandoDrop = String.Format(DropComando, (TblName & "").Replace("]", "]]"), (R("IXName") & "").Replace("]", "]]"))
 						ALdb.Add(ComandoDrop)
 					Next
 				End If

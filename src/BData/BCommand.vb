@@ -195,8 +195,8 @@ Public Class bCommand
 
     Public Property CommandType As CommandType
         Set(Value As CommandType)
-            ' TableDirect is replaced by Text whenever the provider value is not zero.
-            If Value = System.Data.CommandType.TableDirect And m_ProviderSQL <> 0 Then
+            ' TableDirect is replaced by Text for every provider but OLEDB_PROVIDER.
+            If Value = System.Data.CommandType.TableDirect And m_ProviderSQL <> eDataProvider.OLEDB_PROVIDER Then
                 m_CommandType = System.Data.CommandType.Text
             Else
                 m_CommandType = Value

@@ -3,7 +3,6 @@ Imports System.Data.Common
 Imports EllaNix.BData
 Imports System.Data.OleDb
 Imports System.Configuration
-Imports EllaNix.BQueryHelper
 Imports EllaNix.BEnumerations
 
 Namespace BData

@@ -144,10 +144,7 @@ Namespace BGlobal
         ''' <returns>Valore arrotondato</returns>
         ''' <remarks></remarks>
         Public Function RND(ByVal n As Double, ByVal c As Byte) As Double
-            Dim rn As Double
-
-            rn = Math.Round(n, c)
-            Return rn
+            Return Math.Round(n, c)
         End Function
         ''' <summary>
         ''' Arrotonda un valore e azzera a zero i valori non significativi
@@ -242,7 +239,7 @@ Namespace BGlobal
                 Numero = CDbl(NumeroObj)
             End If
 
-            RicostruisciNum = CDbl(Numero)
+            RicostruisciNum = Numero
             If Not VirgolaMobile Then
                 RicostruisciNum = RND(RicostruisciNum, ZeroDopoVirgola_CifreArrSenzaVirgolaMobile)
             Else
@@ -537,8 +534,6 @@ Namespace BGlobal
         Public Function VerificaPasqua(ByVal DataCorr As Date, _
                       Optional ByVal ConMessaggio As Boolean = False, _
                       Optional ByVal CheckLunediInabis As Boolean = True) As Boolean
-            Dim Risultato As Boolean
-            Dim Msg As String
             Dim Data_Pasqua As Object
 
             Data_Pasqua = BGlobal.Pasqua(Year(DataCorr))
@@ -572,7 +567,7 @@ Namespace BGlobal
                 Mese = Month(DataCorr)
                 Giorno = DataCorr.Day
                 Select Case Mese
-                    Case 1
+                    Case BEnumerations.eMesi.GENNAIO
                         If Giorno = 1 Then
                             If ConMessaggio Then Msg = "Capodanno..."
                             Risultato = True
@@ -581,32 +576,32 @@ Namespace BGlobal
                             If ConMessaggio Then Msg = "Epifania..."
                             Risultato = True
                         End If
-                    Case 4
+                    Case BEnumerations.eMesi.APRILE
                         If Giorno = 25 Then
                             If ConMessaggio Then Msg = "Anniversario liberazione..."
                             Risultato = True
                         End If
-                    Case 5
+                    Case BEnumerations.eMesi.MAGGIO
                         If Giorno = 1 Then
                             If ConMessaggio = True Then Msg = "Festa dei lavoratori..."
                             Risultato = True
                         End If
-                    Case 6
+                    Case BEnumerations.eMesi.GIUGNO
                         If Giorno = 2 Then
                             If ConMessaggio = True Then Msg = "Festa della Repubblica..."
                             Risultato = True
                         End If
-                    Case 8
+                    Case BEnumerations.eMesi.AGOSTO
                         If Giorno = 15 Then
                             If ConMessaggio = True Then Msg = "Ferragosto..."
                             Risultato = True
                         End If
-                    Case 11
+                    Case BEnumerations.eMesi.NOVEMBRE
                         If Giorno = 1 Then
                             If ConMessaggio = True Then Msg = "Tutti i santi..."
                             Risultato = True
                         End If
-                    Case 12
+                    Case BEnumerations.eMesi.DICEMBRE
                         If (Giorno = 8) Then
                             If ConMessaggio = True Then Msg = "Immacolata..."
                             Risultato = True

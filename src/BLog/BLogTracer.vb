@@ -139,13 +139,12 @@ Public Module BLogTracer
             ' A missing directory is not created here. The problem goes to the event log and the
             ' function still returns True.
             If System.IO.Directory.Exists(PathFile) Then
-                Dim PathLogFile As String = System.Configuration.ConfigurationManager.AppSettings("B_ArtsFramework_FileLog")
                 If String.IsNullOrEmpty(FileErrors) Then
                     ' Empty file names are taken from the app settings keys.
-                    FileErrors = BConfigurationManager.BAppSettings("B_ArtsFramework_FileLog")
+                    FileErrors = BConfigurationManager.BAppSettings(BConstants.K_FILELOG)
                 End If
                 If String.IsNullOrEmpty(FileEvents) Then
-                    FileEvents = BConfigurationManager.BAppSettings("B_ArtsFramework_FileEvent")
+                    FileEvents = BConfigurationManager.BAppSettings(BConstants.K_FILEEVENT)
                 End If
 
                 PathFileErrors = CreatePathFile(PathFile, FileErrors)
@@ -258,7 +257,7 @@ Public Module BLogTracer
 
         ' Example: Config.Levellog 2 with LevelLog 1 skips the entry, while LevelLog 2 or 3 writes
         ' it. The defaults of 0 on both sides always pass.
-        If CInt(Config.Levellog) <= CInt(LevelLog) Then
+        If Config.Levellog <= LevelLog Then
             CheckLevelLog = True
         Else
             CheckLevelLog = False

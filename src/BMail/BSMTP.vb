@@ -355,7 +355,6 @@ Namespace BMail
 		End Function
 
 		Private Function SendMailSQL() As Boolean
-			Dim mail As MailMessage = Nothing
 			Dim Strlst As String = ""
 
 			Try
@@ -441,10 +440,6 @@ Namespace BMail
 				Me.AddException(ErrorMessage)
 
 				Return False
-			Finally
-				If mail IsNot Nothing Then
-					mail.Dispose()
-				End If
 			End Try
 		End Function
 

@@ -321,13 +321,11 @@ Public Class BFtp
     ''' <remarks></remarks>
     Private Function GetBFile(ByVal FTPRes As FtpWebResponse) As BFile
         Dim ftpStream As Stream = Nothing
-        Dim buffer As [Byte]() = New [Byte](1024) {}
         Dim f As New BFile
 
         Try
             ftpStream = FTPRes.GetResponseStream
             Dim bufferDownload As New List(Of Byte)
-            Dim int2 As Integer = 0
             While ftpStream.CanRead
                 Try
                     ' -1 is the end of the stream; a read error ends the download as a failure.
@@ -337,7 +335,6 @@ Public Class BFtp
                 Catch ex As Exception
                     Throw ex
                 End Try
-                int2 = int2 + 1
             End While
             f.Content = bufferDownload.ToArray
             f.ContentString = BGlobal.BGlobal.GetStringFromByte(f.Content)

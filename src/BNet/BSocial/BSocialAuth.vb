@@ -134,7 +134,7 @@ Namespace BNet.BSocial
 
                 Dim post = "token=" & HttpUtility.UrlEncode(token)
 
-                Dim data As String = BHttp.Post(url_logout, post)
+                BHttp.Post(url_logout, post)
 
                 Return True
             Catch ex As Exception

@@ -44,7 +44,6 @@ Namespace BUtility.SQL
         Private Function LoadKeys() As Boolean
             Dim esito As Boolean
             Dim chiavi() As String = Nothing
-            Dim tipo() As String
             Dim i As Integer
 
             Try
@@ -56,7 +55,6 @@ Namespace BUtility.SQL
                 ' constraint_keys is a comma-separated column list: "ID, Code" gives "ID" and
                 ' "Code". An empty string gives one key with an empty name.
                 chiavi = Me.constraint_keys.Split(",")
-                tipo = Me.constraint_type.Split(",")
                 ' Clearing first makes a reload replace the keys.
                 Me.Keys.Clear()
                 For i = 0 To chiavi.Length - 1
