@@ -50,8 +50,8 @@ Public Class DataTests
 
     <Fact>
     Sub RunSqlWithParameters()
-        Dim t As String = NewTable("J2Clienti")
-        Sql("DROP PROCEDURE IF EXISTS J2Conta; CREATE PROCEDURE J2Conta(IN pMin DECIMAL(10,2)) SELECT COUNT(*) FROM J2Clienti WHERE Importo >= pMin;")
+        Dim t As String = NewTable("SqlClienti")
+        Sql("DROP PROCEDURE IF EXISTS ContaClienti; CREATE PROCEDURE ContaClienti(IN pMin DECIMAL(10,2)) SELECT COUNT(*) FROM SqlClienti WHERE Importo >= pMin;")
         Dim cnn As New BConnection(Setting())
 
         cnn.AddParameter("d", "Quarto")
@@ -65,7 +65,7 @@ Public Class DataTests
         Assert.Equal("Secondo", cnn.ExecuteScalar("SELECT Descrizione FROM " & t & " WHERE ID = ?"))
 
         cnn.AddParameter("min", 20)
-        Assert.Equal(3L, CLng(cnn.ExecuteScalar("{CALL J2Conta(?)}", CommandType.StoredProcedure)))
+        Assert.Equal(3L, CLng(cnn.ExecuteScalar("{CALL ContaClienti(?)}", CommandType.StoredProcedure)))
         cnn.AddParameter("x", 1)
         cnn.ClearParameter()
         Assert.Equal(0, cnn.Parameters.Count)
@@ -92,7 +92,7 @@ Public Class DataTests
 
     <Fact>
     Sub OpenTableAndSaveEdits()
-        Dim t As String = NewTable("J3Clienti")
+        Dim t As String = NewTable("ModificheClienti")
         Dim cnn As New BConnection(Setting())
 
         Dim ro As BDataTable = cnn.ApriDT("SELECT * FROM " & t, True)
@@ -141,44 +141,44 @@ Public Class DataTests
         Assert.False(dv.AllowEdit)
 
         ' A column name that ends with another's; the server's own errors during Update.
-        Sql("DROP TABLE IF EXISTS J3Righe; DROP TABLE IF EXISTS J3Codici; CREATE TABLE J3Codici (ID INT AUTO_INCREMENT PRIMARY KEY, Codice VARCHAR(10) UNIQUE, SottoCodice VARCHAR(10), Note VARCHAR(10))")
-        Dim codici As BDataTable = cnn.ApriDT("SELECT * FROM J3Codici", False)
+        Sql("DROP TABLE IF EXISTS Righe; DROP TABLE IF EXISTS Codici; CREATE TABLE Codici (ID INT AUTO_INCREMENT PRIMARY KEY, Codice VARCHAR(10) UNIQUE, SottoCodice VARCHAR(10), Note VARCHAR(10))")
+        Dim codici As BDataTable = cnn.ApriDT("SELECT * FROM Codici", False)
         codici.Rows.Add(Nothing, "A", "A1", "n")
         Assert.Equal(1, codici.Update())
         codici.Rows(0)("SottoCodice") = "A2"
         Assert.Equal(1, codici.Update())
-        Assert.Equal("A2", cnn.DammiCampoTbl("SottoCodice", "J3Codici", "Codice = 'A'", NothingValue:=""))
-        Sql("INSERT INTO J3Codici (Codice) VALUES ('B')")
+        Assert.Equal("A2", cnn.DammiCampoTbl("SottoCodice", "Codici", "Codice = 'A'", NothingValue:=""))
+        Sql("INSERT INTO Codici (Codice) VALUES ('B')")
         codici.Rows.Add(Nothing, "B", "B1", "n")
         Assert.Throws(Of BErrorPrimaryKeyDuplicate)(Function() codici.Update())
         Assert.Equal(1, codici.Rows.Count)
-        Sql("CREATE TABLE J3Righe (ID INT AUTO_INCREMENT PRIMARY KEY, CodiceID INT, FOREIGN KEY (CodiceID) REFERENCES J3Codici (ID))")
-        Dim righe As BDataTable = cnn.ApriDT("SELECT * FROM J3Righe", False)
+        Sql("CREATE TABLE Righe (ID INT AUTO_INCREMENT PRIMARY KEY, CodiceID INT, FOREIGN KEY (CodiceID) REFERENCES Codici (ID))")
+        Dim righe As BDataTable = cnn.ApriDT("SELECT * FROM Righe", False)
         righe.Rows.Add(Nothing, 999)
         Assert.Throws(Of BErrorRelationRow)(Function() righe.Update())
-        Sql("DROP TABLE J3Righe")
+        Sql("DROP TABLE Righe")
         codici.Rows(0)("Note") = "x"
-        Sql("DROP TABLE J3Codici")
+        Sql("DROP TABLE Codici")
         Assert.IsType(Of Odbc.OdbcException)(Record.Exception(Function() codici.Update()))
         Assert.Equal("n", codici.Rows(0)("Note"))
     End Sub
 
     <Fact>
     Sub StoredProcedureResultSets()
-        Dim t As String = NewTable("J4Clienti")
-        Sql("DROP PROCEDURE IF EXISTS J4Sopra; CREATE PROCEDURE J4Sopra(IN pMin DECIMAL(10,2)) SELECT * FROM J4Clienti WHERE Importo >= pMin ORDER BY ID;" &
-            "DROP PROCEDURE IF EXISTS J4Tutti; CREATE PROCEDURE J4Tutti() SELECT * FROM J4Clienti ORDER BY ID;")
+        Dim t As String = NewTable("ProcClienti")
+        Sql("DROP PROCEDURE IF EXISTS ClientiSopra; CREATE PROCEDURE ClientiSopra(IN pMin DECIMAL(10,2)) SELECT * FROM ProcClienti WHERE Importo >= pMin ORDER BY ID;" &
+            "DROP PROCEDURE IF EXISTS ClientiTutti; CREATE PROCEDURE ClientiTutti() SELECT * FROM ProcClienti ORDER BY ID;")
         Dim cnn As New BConnection(Setting())
 
-        Assert.Equal(3, cnn.ApriDT("{CALL J4Tutti()}", CommandType.StoredProcedure).Rows.Count)
-        Dim dt As BDataTable = cnn.ApriDT("{CALL J4Sopra(?)}", New Odbc.OdbcParameter("min", 20))
+        Assert.Equal(3, cnn.ApriDT("{CALL ClientiTutti()}", CommandType.StoredProcedure).Rows.Count)
+        Dim dt As BDataTable = cnn.ApriDT("{CALL ClientiSopra(?)}", New Odbc.OdbcParameter("min", 20))
         Assert.Equal("Secondo", dt.Rows(0)("Descrizione"))
         Assert.Equal(2, dt.Rows.Count)
 
         cnn.ApriDatabase()
-        Dim ds As BDataSet = cnn.ApriDS("{CALL J4Sopra(?)}", New SqlClient.SqlParameter("min", 30))
+        Dim ds As BDataSet = cnn.ApriDS("{CALL ClientiSopra(?)}", New SqlClient.SqlParameter("min", 30))
         Assert.Equal(1, ds.Tables(0).Rows.Count)
-        Assert.Equal("{CALL J4Sopra(?)}", ds.SqlCommand)
+        Assert.Equal("{CALL ClientiSopra(?)}", ds.SqlCommand)
         Sql("UPDATE " & t & " SET Importo = 50")
         ds.Reload(cnn)
         cnn.ChiudiDatabase()
@@ -187,7 +187,7 @@ Public Class DataTests
 
     <Fact>
     Sub TransactionsCommitAndRollBack()
-        Dim t As String = NewTable("J5Clienti")
+        Dim t As String = NewTable("TransClienti")
         Dim cnn As New BConnection(Setting())
 
         cnn.BeginTrans()
@@ -206,7 +206,7 @@ Public Class DataTests
 
     <Fact>
     Sub Lookups()
-        Dim t As String = NewTable("J6Clienti")
+        Dim t As String = NewTable("LookupClienti")
         Dim cnn As New BConnection(Setting())
 
         Assert.Equal("Terzo", cnn.DammiCampoTbl("Descrizione", t, "ID = 3"))
@@ -220,8 +220,8 @@ Public Class DataTests
         Assert.Equal(1L, BGlobal.GeneraCodice(t, "ID", cnn, "ID > 10"))
         Assert.True(BGlobal.EsistonoRecord(t, cnn, "Importo > 20"))
         Assert.False(BGlobal.EsistonoRecord(t, cnn, "Importo > 100"))
-        Assert.ThrowsAny(Of Exception)(Function() BGlobal.GeneraCodice("J6Manca", "ID", cnn))
-        Assert.ThrowsAny(Of Exception)(Function() BGlobal.EsistonoRecord("J6Manca", cnn))
+        Assert.ThrowsAny(Of Exception)(Function() BGlobal.GeneraCodice("TabellaMancante", "ID", cnn))
+        Assert.ThrowsAny(Of Exception)(Function() BGlobal.EsistonoRecord("TabellaMancante", cnn))
     End Sub
 
     <Fact>
@@ -230,7 +230,7 @@ Public Class DataTests
         Dim dt As New BDataTable()
         dt.Columns.Add("Descrizione")
         dt.Rows.Add("x")
-        Assert.False(cnn.InsertDT(dt, "J9Clienti", New BColumnBind With {.ColumnSource = "Descrizione", .ColumnDestination = "Descrizione"}))
+        Assert.False(cnn.InsertDT(dt, "BulkClienti", New BColumnBind With {.ColumnSource = "Descrizione", .ColumnDestination = "Descrizione"}))
         Assert.Single(cnn.ExceptionList)
     End Sub
 
@@ -238,7 +238,7 @@ Public Class DataTests
         Inherits BBaseObject
         Public Property Importo As Decimal
         Public Sub New(id As Integer, cnn As BConnection)
-            MyBase.New(id, "J11Clienti", cnn)
+            MyBase.New(id, "RecordClienti", cnn)
         End Sub
         Public Sub New(dr As DataRow, cnn As BConnection)
             MyBase.New(dr, cnn)
@@ -264,8 +264,8 @@ Public Class DataTests
 
     <Fact>
     Sub RecordObjects()
-        Dim t As String = NewTable("J11Clienti")
-        Sql("DROP PROCEDURE IF EXISTS J11Cerca; CREATE PROCEDURE J11Cerca(IN pNome VARCHAR(50)) SELECT * FROM J11Clienti WHERE Descrizione = pNome;")
+        Dim t As String = NewTable("RecordClienti")
+        Sql("DROP PROCEDURE IF EXISTS CercaCliente; CREATE PROCEDURE CercaCliente(IN pNome VARCHAR(50)) SELECT * FROM RecordClienti WHERE Descrizione = pNome;")
         Dim cnn As New BConnection(Setting())
 
         Dim c As New Cliente(2, cnn)
@@ -274,7 +274,7 @@ Public Class DataTests
         Assert.Equal(20D, c.Importo)
         Assert.True(New Cliente(99, cnn).IsNothing)
 
-        Dim sp As New Cliente("{CALL J11Cerca(?)}", cnn, New SqlClient.SqlParameter("nome", "Terzo"))
+        Dim sp As New Cliente("{CALL CercaCliente(?)}", cnn, New SqlClient.SqlParameter("nome", "Terzo"))
         Assert.Equal(3, sp.ID)
 
         Dim tabella As BDataTable = c.Tabella()
